@@ -190,7 +190,7 @@ Public Class EWS
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                     If attachmentFileName.Contains(UCase(".TIF")) Then
                                         WriteToLogFile("Convert TIF to PDF")
-                                        attachmentFileName = CStr(TIF2PDF.i(attachmentFileName))
+                                        attachmentFileName = CStr(TIF2PDF.ConvertToPDF(attachmentFileName))
                                     End If
                                     aList.Add(attachmentFileName)
                                 End If

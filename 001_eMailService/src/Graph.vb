@@ -220,12 +220,12 @@ Public Class Graph
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
 
                                     ' Contains is case-sensitive here, so only names with an
-                                    ' upper-case .TIF go through TIF2PDF.i. The path it returns
+                                    ' upper-case .TIF go through TIF2PDF.ConvertToPDF. The path it returns
                                     ' replaces savename for both the merge list and the write
                                     ' below.
                                     If savename.Contains(UCase(".TIF")) Then
                                         WriteToLogFile("Convert TIF to PDF")
-                                        savename = TIF2PDF.i(savename)
+                                        savename = TIF2PDF.ConvertToPDF(savename)
                                     End If
 
                                     AllAttachmentFiles.Add(savename)

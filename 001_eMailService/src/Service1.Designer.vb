@@ -2,6 +2,11 @@
 Partial Class Service1
     Inherits System.ServiceProcess.ServiceBase
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+    End Sub
+
     'UserService overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

@@ -373,7 +373,7 @@ Public Class Service1
                                     'Add  file to pdf list
                                     If uniqueFilename.Contains(UCase(".TIF")) Then
                                         WriteToLogFile("Convert TIF to PDF")
-                                        uniqueFilename = TIF2PDF.i(uniqueFilename)
+                                        uniqueFilename = TIF2PDF.ConvertToPDF(uniqueFilename)
                                     End If
 
                                     FileList.Add(uniqueFilename)

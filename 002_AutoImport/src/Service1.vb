@@ -2120,4 +2120,44 @@ NextFile9:
 
     End Sub
 
+    Sub OneFile_Batch_Seperation()
+        WriteToLogFile("OneFile_Batch_Seperation is not written yet")
+    End Sub
+
+    Sub AIseparation()
+        WriteToLogFile("AIseparation is not written yet")
+    End Sub
+
+    Sub OneDoc_Batch_Seperation()
+        WriteToLogFile("OneDoc_Batch_Seperation is not written yet")
+    End Sub
+
+    Sub SeparatorPage_Separation()
+        WriteToLogFile("SeparatorPage_Separation is not written yet")
+    End Sub
+
+    Sub File_separation()
+        WriteToLogFile("File_separation is not written yet")
+    End Sub
+
+    Function PDFsecCheck(ByVal FullFilename As String) As String
+        WriteToLogFile("PDFsecCheck is not written yet")
+        Return "NOT secured"
+    End Function
+
+    Function LoopPDFpasswordList(ByVal FullFilename As String) As String
+        WriteToLogFile("LoopPDFpasswordList is not written yet")
+        Return Nothing
+    End Function
+
+    Function CheckInkCoverageForPagesONE(ByVal FullFilename As String) As String
+        WriteToLogFile("CheckInkCoverageForPagesONE is not written yet")
+        Return "BW"
+    End Function
+
+    Function GetBarcodeFromSepSheet(ByVal tifPath As String) As String
+        WriteToLogFile("GetBarcodeFromSepSheet is not written yet")
+        Return ""
+    End Function
+
 End Class

@@ -501,4 +501,70 @@ skip:
         Next
     End Sub
 
+    ''' <summary>
+    ''' Opens a new batch of class BatchName, named by BatchNameFunction(BatchNaming), with priority Prio
+    ''' and, when BatchFieldsEnabled, batch fields 01 to 03. Its first document, of form type FormType,
+    ''' is oDocument, which the index fields are written to; CloseTheBatch deletes it if it gets no page.
+    ''' </summary>
+    Public Sub CreateBatch()
+        WriteToLogFile("Create a batch of class " & BatchName)
+        m_oBatch = m_oApp.CreateBatch(BatchName, BatchNameFunction(BatchNaming))
+        If IsNumeric(Prio) Then m_oBatch.Priority = CInt(Prio)
+        If BatchFieldsEnabled = "True" Then
+            If BatchFieldName01 <> "" Then m_oBatch.BatchFields(BatchFieldName01).Value = BatchFieldValue01
+            If BatchFieldName02 <> "" Then m_oBatch.BatchFields(BatchFieldName02).Value = BatchFieldValue02
+            If BatchFieldName03 <> "" Then m_oBatch.BatchFields(BatchFieldName03).Value = BatchFieldValue03
+        End If
+        oDocument = m_oBatch.CreateDocument(FormType)
+        BatchCreated = "1"
+    End Sub
+
+    ''' <summary>
+    ''' Sets the index field Indexfield_Name of oDocument to Indexfield_Value. A value may name one of the
+    ''' values of the current file: {CSV1}, {CSV2}, ... (the fields of the CSV sidecar), {AI_DocID},
+    ''' {File_Name}, {File_CreationTime} or {LastFolderinSUBdir}; any other text is written as it is.
+    ''' </summary>
+    Public Sub AddIndexFields()
+        Dim Value As String = Indexfield_Value
+        Select Case Value
+            Case "{AI_DocID}" : Value = AI_DocID
+            Case "{File_Name}" : Value = File_Name
+            Case "{File_CreationTime}" : Value = File_CreationTime
+            Case "{LastFolderinSUBdir}" : Value = LastFolderinSUBdir
+        End Select
+        If Value Like "{CSV#*}" AndAlso CSV_Array IsNot Nothing Then
+            Dim i As Integer = CInt(Mid(Value, 5, Len(Value) - 5))
+            Value = If(i >= 1 And i <= CSV_Array.Length, CSV_Array(i - 1).Trim, "")
+        End If
+        WriteToLogFile("Set index field " & Indexfield_Name & " = " & Value)
+        oDocument.IndexFields(Indexfield_Name).Value = Value
+    End Sub
+
+    ''' <summary>
+    ''' The prefix of a file moved to the error folder: the date and a GUID fragment, so that files of the
+    ''' same name do not meet there.
+    ''' </summary>
+    Public Function myGUIDincorrect() As String
+        Return Format(Now, "yyyyMMdd") & "_" & Left(System.Guid.NewGuid().ToString(), 5) & "_"
+    End Function
+
+    ''' <summary>
+    ''' The start of a renamed file's name: the user name of the file's owner and "-AIRN-", the mark that
+    ''' the import routines look for. UsernameFromFileName reads the owner back.
+    ''' </summary>
+    Public Function OwnerFromFile(ByVal FullFilename As String) As String
+        Dim Owner As String
+        Try
+            Owner = File.GetAccessControl(FullFilename).GetOwner(GetType(System.Security.Principal.NTAccount)).Value
+        Catch ex As Exception
+            ' Where the file system keeps no access control lists the owner is the user of the service.
+            Owner = Environment.UserName
+        End Try
+        Return Mid(Owner, InStrRev(Owner, "\") + 1) & "-AIRN-"
+    End Function
+
+    Public Function UsernameFromFileName(ByVal FileName As String) As String
+        Return Left(FileName, InStr(FileName, "-AIRN-") - 1)
+    End Function
+
 End Module

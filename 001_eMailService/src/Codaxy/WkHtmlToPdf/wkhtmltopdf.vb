@@ -31,4 +31,37 @@ Public Class PdfOutput
     Public Property OutputCallback As Action(Of PdfDocument, Byte())
 End Class
 
+''' <summary>
+''' The HTML page that a conversion reads.
+''' </summary>
+Public Class PdfDocument
+    Public Property Url As String
+End Class
+
+''' <summary>
+''' Turns an HTML file into a PDF file with the wkhtmltopdf program, within Timeout milliseconds.
+''' </summary>
+Public Class PdfConvert
+    Public Shared Property Timeout As Integer = 60000
+
+    Public Shared Sub ConvertHtmlToPdf(htmlFile As String, pdfFile As String)
+        ConvertHtmlToPdf(New PdfDocument With {.Url = htmlFile}, New PdfOutput With {.OutputFilePath = pdfFile})
+    End Sub
+
+    Public Shared Sub ConvertHtmlToPdf(document As PdfDocument, output As PdfOutput)
+        ' wkhtmltopdf is a native program: it gets "/" where the service joins paths with "\".
+        Dim si As New ProcessStartInfo("wkhtmltopdf", "-q """ & document.Url.Replace("\", "/") & """ """ & output.OutputFilePath.Replace("\", "/") & """") With {
+            .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
+        si.EnvironmentVariables("QT_QPA_PLATFORM") = "offscreen"
+        Using p As Process = Process.Start(si)
+            Dim errorText = p.StandardError.ReadToEndAsync()
+            If Not p.WaitForExit(Timeout) Then
+                p.Kill()
+                Throw New PdfConvertTimeoutException()
+            End If
+            If p.ExitCode <> 0 Then Throw New PdfConvertException("HTML to PDF conversion failed: " & errorText.Result)
+        End Using
+    End Sub
+End Class
+
 End Namespace

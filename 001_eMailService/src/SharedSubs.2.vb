@@ -113,7 +113,7 @@ Module SharedSubs
                 WriteToLogFile("SuccessMail is = 1")
                 If Globals.AutoReplySuccess Then
                     WriteToLogFile("AutoReplySuccess = true then send success autoreply")
-                    If ReplyList.CheckReplyList(Globals.OutgoingSMTPtoAddress, "success") Then
+                    If ReplyList.CheckReplyList(Globals.OutgoingSMTPtoAddress, "Success") Then
                         WriteToLogFile("email exists in the Do not Reply list, Success mail is not sent.")
                         Exit Sub
                     Else

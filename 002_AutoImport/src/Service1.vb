@@ -1025,6 +1025,7 @@ NextBatchinList:
                 Dim FoundFileCreationTime As String = My.Computer.FileSystem.GetFileInfo(foundFile).CreationTime.Date
                 Dim File_Length As String = My.Computer.FileSystem.GetFileInfo(foundFile).Length
                 LastFolderinSUBdir = My.Computer.FileSystem.GetFileInfo(foundFile).Directory.Name.ToString
+                GlobalFile = My.Computer.FileSystem.GetFileInfo(foundFile)
                 WriteToLogFile("Getting file " & FoundFileName)
 
                 '----------------------------------------------
@@ -1259,6 +1260,7 @@ NextFile1:
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(Path, s, "*-AIRN-*")
 
                 If My.Computer.FileSystem.GetFileInfo(foundFile).Directory.Name.ToString = "TMP" Then Continue For
+                If CBool(CSVfile) AndAlso foundFile.ToLower.EndsWith("." & CSV_FileExtension.ToLower) Then Continue For ' the sidecar goes with its file
                 Dim FoundFileName As String = My.Computer.FileSystem.GetName(foundFile)
                 Dim FoundFileCreationTime As String = My.Computer.FileSystem.GetFileInfo(foundFile).CreationTime.Date
                 Dim File_Length As String = My.Computer.FileSystem.GetFileInfo(foundFile).Length
@@ -1571,6 +1573,7 @@ NextFile2:
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(Path, s, "*-AIRN-*")
 
                 If My.Computer.FileSystem.GetFileInfo(foundFile).Directory.Name.ToString = "TMP" Then Continue For
+                If CBool(CSVfile) AndAlso foundFile.ToLower.EndsWith("." & CSV_FileExtension.ToLower) Then Continue For ' the sidecar goes with its file
                 Dim FoundFileName As String = My.Computer.FileSystem.GetName(foundFile)
                 Dim FoundFileCreationTime As String = My.Computer.FileSystem.GetFileInfo(foundFile).CreationTime.Date
                 Dim File_Length As String = My.Computer.FileSystem.GetFileInfo(foundFile).Length

@@ -29,6 +29,7 @@ Module SharedSubs
     Public Function LastFolderInPath(ByVal PathString As String)
         Dim LastInPath As String
         Dim sStr As Integer
+        PathString = PathString.Replace("/", "\")
         If PathString.Substring(PathString.Length - 1) = "\" Then
             sStr = InStrRev(PathString.Remove(PathString.Length - 1, 1), "\")
             LastInPath = Mid(PathString.Remove(PathString.Length - 1, 1), sStr + 1)
@@ -123,7 +124,7 @@ Module SharedSubs
     Public Sub StatisticsWrite(ByVal STRimportdate As String, ByVal STRimporttime As String, ByVal STRbatchprofilename As String, ByVal STRbatchname As String, ByVal STRimportfolder As String, ByVal STRfilename As String, ByVal STRPageCount As Integer)
         Dim cnn As System.Data.OleDb.OleDbConnection = Nothing
         Dim SQL_Filename As String
-        SQL_Filename = Mid(Left(File_Name, Len(File_Name) - 4), 22, Len(File_Name) - 21)
+        SQL_Filename = Mid(Left(File_Name, Len(File_Name) - 4), 22)
         WriteToLogFile("Start StatisticWrite")
         Try
             WriteToLogFile("Open DB")

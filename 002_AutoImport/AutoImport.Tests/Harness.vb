@@ -52,6 +52,7 @@ Public Module Harness
         Globals.CheckStartOK = "1"
         Globals.ImportBetween = "0"
         Globals.ReloginCounter = 0
+        Globals.BatchCreated = "0"
         SetSetting("BackUpYesNo", "1")
         SetSetting("FilesInFolderHour", "0")
         SetSetting("UserprofilONOFF", "0")

@@ -282,7 +282,9 @@ Module SharedSubs
         Try
             Dim reader1 As Reader = New Reader()
 
-            reader1.ExtractToFolder(EMLfile, outputfolder)
+            ' MsgReader names the body file after the subject (else "email"), as .htm or, for a plain-text
+            ' mail, as .txt, and returns it first.
+            Dim BodyFile As String = reader1.ExtractToFolder(EMLfile, outputfolder)(0)
 
             ' eMailAttachmentPath is joined to "TMP" with no separator, so it must end with a
             ' backslash.
@@ -290,15 +292,10 @@ Module SharedSubs
                 My.Computer.FileSystem.CreateDirectory(Globals.eMailAttachmentPath & "TMP")
             End If
 
-            Dim SubChoise As String
-            ' The extracted HTML file is expected to be named after the subject. A subject stored
-            ' as the literal text "Nothing" is looked up as "email.htm" instead.
-            If Globals.OutgoingSMTPsubject = "Nothing" Then SubChoise = "email" Else SubChoise = Globals.OutgoingSMTPsubject
-
-            WriteToLogFile("Get HTML content from: " & outputfolder & "\" & SubChoise & ".htm")
+            WriteToLogFile("Get HTML content from: " & BodyFile)
             WriteToLogFile("Create temp PDF: " & Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
 
-            Codaxy.WkHtmlToPdf.PdfConvert.ConvertHtmlToPdf(outputfolder & "\" & SubChoise & ".htm", Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
+            Codaxy.WkHtmlToPdf.PdfConvert.ConvertHtmlToPdf(BodyFile, Globals.eMailAttachmentPath & "TMP\" & Globals.MailUID & "_BODY.pdf")
 
             ' The entire extraction folder is removed, so the caller must not rely on anything
             ' left in it. If the conversion fails first, the folder stays in place.

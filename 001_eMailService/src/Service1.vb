@@ -25,7 +25,6 @@ Public Class Service1
     End Sub
     Public Sub POP3download()
 
-        Dim FileList As New ArrayList
         If LoggingForemail = "1" Then
             Log.Enabled = True
             Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log"))
@@ -53,6 +52,7 @@ Public Class Service1
                 WriteToLogFile("Try downloading all emails")
                 For Each uid In uids
                     MailUID = uid
+                    Dim FileList As New ArrayList
 
                     'get the current email into _POP3 Object
                     Dim eml As Byte() = _POP3.GetMessageByUID(uid)
@@ -223,8 +223,6 @@ Public Class Service1
 
     Public Sub iMAPdownload()
 
-        Dim FileList As New ArrayList
-
         If LoggingForemail = "1" Then
             Log.Enabled = True
             Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log"))
@@ -279,6 +277,7 @@ Public Class Service1
                 For Each uid In uids
                     WriteToLogFile("Get every mail")
                     MailUID = uid
+                    Dim FileList As New ArrayList
 
                     Dim eml As Byte() = _imap.GetMessageByUID(uid)
 
@@ -367,11 +366,13 @@ Public Class Service1
                                 Dim uniqueFilename As String
                                 If DownloadOption = "Attachments only" Then
                                     uniqueFilename = eMailAttachmentPath & myGUID() & attachment.SafeFileName
+                                    attachment.Save(uniqueFilename)
                                 Else
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                     uniqueFilename = eMailAttachmentPath & "TMP\" & myGUID() & attachment.SafeFileName
+                                    attachment.Save(uniqueFilename)
                                     'Add  file to pdf list
-                                    If uniqueFilename.Contains(UCase(".TIF")) Then
+                                    If UCase(uniqueFilename).Contains(".TIF") Then
                                         WriteToLogFile("Convert TIF to PDF")
                                         uniqueFilename = TIF2PDF.ConvertToPDF(uniqueFilename)
                                     End If
@@ -382,8 +383,6 @@ Public Class Service1
 
                                 SuccessMail = "1"
                                 WriteToLogFile("Save correct attachment file to " & uniqueFilename)
-
-                                attachment.Save(uniqueFilename)
 
                                 ' Write entry into the index file for further processing
 

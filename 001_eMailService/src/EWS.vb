@@ -40,8 +40,6 @@ Public Class EWS
                sslerror As System.Net.Security.SslPolicyErrors) True
         End If
 
-        'Create array for the attachments so it will be possible to insert them in a pdf index file ("create index file")
-        Dim aList As New ArrayList
         'Create an instance of the ExchangeService class
         Try
             Dim Exservice As New ExchangeService(exchversion) With {
@@ -94,6 +92,8 @@ Public Class EWS
 
             WriteToLogFile("Start getting emails")
             For Each Itm In FindResults.Items
+                'Create array for the attachments so it will be possible to insert them in a pdf index file ("create index file")
+                Dim aList As New ArrayList
                 Dim MSG As EmailMessage = EmailMessage.Bind(Exservice, Itm.Id)
                 MailUID = Left(Itm.Id.ToString, 10)
                 If MSG.Subject = vbNullString Then
@@ -185,9 +185,11 @@ Public Class EWS
                                 Dim attachmentFileName As String
                                 If DownloadOption = "Attachments only" Then
                                     attachmentFileName = eMailAttachmentPath & myGUID() & RemoveUnwantedChar(fileAttachment.Name)
+                                    fileAttachment.Load(attachmentFileName)
                                 Else
                                     attachmentFileName = eMailAttachmentPath & "TMP\" & myGUID() & RemoveUnwantedChar(fileAttachment.Name)
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
+                                    fileAttachment.Load(attachmentFileName)
                                     If attachmentFileName.Contains(UCase(".TIF")) Then
                                         WriteToLogFile("Convert TIF to PDF")
                                         attachmentFileName = CStr(TIF2PDF.ConvertToPDF(attachmentFileName))
@@ -196,7 +198,6 @@ Public Class EWS
                                 End If
                                 SuccessMail = "1"
                                 WriteToLogFile("Save correct attachment file to " & attachmentFileName)
-                                fileAttachment.Load(attachmentFileName)
                                 CreateMailIndexFile(attachmentFileName)
                                 WriteToLogFile("Add files to list of OK attachments")
                                 objList.Items.Add(New AttachmentItem(fileAttachment.Name, AttachmentFileStatusOK))

@@ -75,7 +75,7 @@ Friend Module TIF2PDF
             ' Zero margins let each image cover the whole A4 page.
             Dim mydoc As New iTextSharp.text.Document(iTextSharp.text.PageSize.A4, 0, 0, 0, 0)
             Dim mywriter As iTextSharp.text.pdf.PdfWriter = iTextSharp.text.pdf.PdfWriter.GetInstance(mydoc, New FileStream(fullPath + "\" + filename + ".pdf", FileMode.Create))
-            Dim mybmp As New System.Drawing.Bitmap(TIFfile)
+            Dim mybmp As New System.Drawing.Bitmap(TIFfile.Replace("\", "/"))
             ' Each frame of the TIF becomes one PDF page.
             Dim pages As Integer = mybmp.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
             Dim cb As iTextSharp.text.pdf.PdfContentByte

@@ -212,17 +212,20 @@ Public Class Graph
                                 ' "Attachments only" writes straight to the attachment folder;
                                 ' every other option stages the file in TMP and adds its path to
                                 ' the merge list.
+                                ' The cast expects a FileAttachment, so any other attachment kind
+                                ' throws at the write and is logged as unsaved without an AF entry.
                                 If DownloadOption = "Attachments only" Then
                                     savename = eMailAttachmentPath & myGUID() & RemoveUnwantedChar(Attachment.Name)
+                                    File.WriteAllBytes(savename, CType(Attachment, Microsoft.Graph.Models.FileAttachment).ContentBytes)
                                 Else
                                     savename = eMailAttachmentPath & "TMP\" & myGUID() & RemoveUnwantedChar(Attachment.Name)
 
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
+                                    File.WriteAllBytes(savename, CType(Attachment, Microsoft.Graph.Models.FileAttachment).ContentBytes)
 
                                     ' Contains is case-sensitive here, so only names with an
-                                    ' upper-case .TIF go through TIF2PDF.ConvertToPDF. The path it returns
-                                    ' replaces savename for both the merge list and the write
-                                    ' below.
+                                    ' upper-case .TIF go through TIF2PDF.ConvertToPDF once written. The
+                                    ' PDF path it returns replaces savename in the merge list.
                                     If savename.Contains(UCase(".TIF")) Then
                                         WriteToLogFile("Convert TIF to PDF")
                                         savename = TIF2PDF.ConvertToPDF(savename)
@@ -236,9 +239,6 @@ Public Class Graph
                                 SuccessMail = "1"
 
                                 WriteToLogFile("Save correct attachment file to " & savename)
-                                ' The cast expects a FileAttachment, so any other attachment kind
-                                ' throws here and is logged as unsaved without an AF entry.
-                                File.WriteAllBytes(savename, CType(Attachment, Microsoft.Graph.Models.FileAttachment).ContentBytes)
                                 CreateMailIndexFile(savename)
                                 WriteToLogFile("Add files to list of OK attachments")
                                 AF.Items.Add(New AttachmentItem(Attachment.Name, AttachmentFileStatusOK))

@@ -596,7 +596,9 @@ Public Class Service1
                         EWS.Download()
                     Else
                         WriteToLogFile("eMailType = Graph")
+                        ReadyForNextRow = "0"
                         Graph.DownloadGraphMailAsync()
+                        Do While ReadyForNextRow <> "1" : Await Task.Delay(100) : Loop
                     End If
                 End If
                 WriteToLogFile("goto next row in DB")

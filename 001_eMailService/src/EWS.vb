@@ -190,7 +190,7 @@ Public Class EWS
                                     attachmentFileName = eMailAttachmentPath & "TMP\" & myGUID() & RemoveUnwantedChar(fileAttachment.Name)
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                     fileAttachment.Load(attachmentFileName)
-                                    If attachmentFileName.Contains(UCase(".TIF")) Then
+                                    If UCase(attachmentFileName).Contains(".TIF") Then
                                         WriteToLogFile("Convert TIF to PDF")
                                         attachmentFileName = CStr(TIF2PDF.ConvertToPDF(attachmentFileName))
                                     End If

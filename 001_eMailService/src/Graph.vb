@@ -80,10 +80,6 @@ Public Class Graph
             End If
 
 
-            ' Holds the paths of staged attachments for the merge step. It is declared once per
-            ' pass, not once per message, so its entries build up across all messages.
-            Dim AllAttachmentFiles As New ArrayList
-
             WriteToLogFile("Get mail from profile: " & emailProfileName)
             WriteToLogFile("Get all email from " & SharedMailboxEmail)
             WriteToLogFile("Get mail from inbox folder: " & InboxFolder)
@@ -119,6 +115,8 @@ Public Class Graph
 
             Dim mails As List(Of Message) = mailRequest.Value
             For Each item As Message In mails
+                ' Holds the paths of this message's staged attachments for the merge step.
+                Dim AllAttachmentFiles As New ArrayList
 
                 ' Errors are caught per message, so a failure skips the rest of that message's
                 ' steps while the loop goes on to the next message.
@@ -223,10 +221,9 @@ Public Class Graph
                                     My.Computer.FileSystem.CreateDirectory(eMailAttachmentPath & "TMP")
                                     File.WriteAllBytes(savename, CType(Attachment, Microsoft.Graph.Models.FileAttachment).ContentBytes)
 
-                                    ' Contains is case-sensitive here, so only names with an
-                                    ' upper-case .TIF go through TIF2PDF.ConvertToPDF once written. The
-                                    ' PDF path it returns replaces savename in the merge list.
-                                    If savename.Contains(UCase(".TIF")) Then
+                                    ' A .TIF, in any case, goes through TIF2PDF.ConvertToPDF once written.
+                                    ' The PDF path it returns replaces savename in the merge list.
+                                    If UCase(savename).Contains(".TIF") Then
                                         WriteToLogFile("Convert TIF to PDF")
                                         savename = TIF2PDF.ConvertToPDF(savename)
                                     End If

@@ -918,6 +918,7 @@ NextAttachement:
                     WriteToLogFile("Batch separation is set to file")
                     File_separation()
                 End If
+                If CBool(DeleteSubfolder) Then DeleteSubfoldersFunction(Path)
 NextBatchinList:
                 WriteToLogFile("Goto next row in list")
             Next
@@ -1658,8 +1659,12 @@ NextFile2:
                         ' The frames go under WorkingFolder\TMP, a folder name that every loop in
                         ' this class skips.
                         tmpFilePath = WorkingFolder & "\TMP\" & tmpFileName & ".tif"
-                        ' Saving after SelectActiveFrame writes the currently selected frame.
-                        MultipageImage.Save(tmpFilePath)
+                        ' A copy of the frame selected by SelectActiveFrame is saved, as the image
+                        ' itself would be saved with all its frames. GDI+ takes the path as it is (no
+                        ' "\" mapping), so it is handed over with "/".
+                        Using Frame As New Bitmap(MultipageImage)
+                            Frame.Save(Replace(tmpFilePath, "\", "/"), ImageFormat.Tiff)
+                        End Using
                         Dim Bar As String = GetBarcodeFromSepSheet(tmpFilePath)
                         ' Only a page whose barcode equals this fixed value counts as a separator.
                         ' Example for pages S, A, B, S, C: A and B go into one batch, the second S
@@ -2120,24 +2125,201 @@ NextFile9:
 
     End Sub
 
+    ''' <summary>"1 File/Batch": each file a batch of its own holding one document of its pages.</summary>
     Sub OneFile_Batch_Seperation()
-        WriteToLogFile("OneFile_Batch_Seperation is not written yet")
+        WriteToLogFile("OneFile_Batch_Seperation started")
+        DocumentSeparation("File", False, False)
     End Sub
 
+    ''' <summary>"AI SepSheet &amp; Fixed page 1" and "Patch Code": a batch a file, a document from page 1 and from each separator sheet.</summary>
     Sub AIseparation()
-        WriteToLogFile("AIseparation is not written yet")
+        WriteToLogFile("AIseparation started")
+        DocumentSeparation("File", True, False)
     End Sub
 
+    ''' <summary>"1 Doc/Batch": a file split into documents at its separator sheets, each document a batch of its own.</summary>
     Sub OneDoc_Batch_Seperation()
-        WriteToLogFile("OneDoc_Batch_Seperation is not written yet")
+        WriteToLogFile("OneDoc_Batch_Seperation started")
+        DocumentSeparation("Document", True, False)
     End Sub
 
+    ''' <summary>"SeparatorPage": a batch a file, each separator page imported as the first page of a new document.</summary>
     Sub SeparatorPage_Separation()
-        WriteToLogFile("SeparatorPage_Separation is not written yet")
+        WriteToLogFile("SeparatorPage_Separation started")
+        DocumentSeparation("File", True, True)
     End Sub
 
+    ''' <summary>By file: each file one document, in one batch a pass (a subfolder with NewBatchSubfolder, new at MaxDocumentInBatch).</summary>
     Sub File_separation()
-        WriteToLogFile("File_separation is not written yet")
+        WriteToLogFile("File_separation started")
+        DocumentSeparation("Pass", False, False)
+    End Sub
+
+    ''' <summary>
+    ''' What the document separations share: the per-file steps of the loose-page routines, with each
+    ''' file's pages put into documents of form type FormType that get the row's index fields. Each file
+    ''' starts a document. A batch closes at the end of the pass ("Pass"), after each file ("File") or
+    ''' before each new document ("Document"). With Split the frames of an image are read one by one and
+    ''' a separator sheet (barcode 1234567890) starts a new document, as its first page with KeepSheet,
+    ''' else dropped. A PDF is imported whole, one run of pages with no sheet looked for.
+    ''' </summary>
+    Private Sub DocumentSeparation(BatchPer As String, Split As Boolean, KeepSheet As Boolean)
+        If ReloginCounter >= RestartCount Then
+            WriteToLogFile("Relogin counter is larger than " & RestartCount)
+            Relogin()
+        End If
+        Try
+            Dim dsIF As New DataSet
+            If SetIndexField Then
+                Dim dbIF As New OleDbDataAdapter("select * from IndexFields where PUID = ?", cn)
+                dbIF.SelectCommand.Parameters.AddWithValue("@PUID", PUID)
+                dbIF.Fill(dsIF)
+            End If
+            Dim NewDocument As Boolean
+            ' Imports a page file into the current document, first starting a new one when NewDocument is set.
+            Dim ImportPages = Sub(PageFile As String)
+                                  If NewDocument Then
+                                      If BatchPer = "Document" Then CloseTheBatch()
+                                      If Not BatchCreated = "1" Then CreateBatch()
+                                      If oDocument.PageCount > 0 Then oDocument = m_oBatch.CreateDocument(FormType)
+                                      AI_DocID = oDocument.UniqueID.ToString
+                                      If SetIndexField Then
+                                          For Each indexrecord As DataRow In dsIF.Tables(0).Rows
+                                              Indexfield_Name = indexrecord("IndexField")
+                                              Indexfield_Value = indexrecord("IndexValue")
+                                              AddIndexFields()
+                                          Next
+                                      End If
+                                      NewDocument = False
+                                  End If
+                                  oPages = m_oBatch.ImportFile(PageFile)
+                                  For Each oPage As Page In oPages
+                                      oPage.MoveToDocument(oDocument)
+                                  Next
+                                  PageCount = PageCount + oPages.Count
+                              End Sub
+            Dim s As Integer = If(CBool(SubFolder), FileIO.SearchOption.SearchAllSubDirectories, FileIO.SearchOption.SearchTopLevelOnly)
+
+            For Each foundFile As String In My.Computer.FileSystem.GetFiles(Path, s, "*-AIRN-*")
+                GlobalFile = My.Computer.FileSystem.GetFileInfo(foundFile)
+                If GlobalFile.Directory.Name = "TMP" Then Continue For
+                Dim FoundFileName As String = GlobalFile.Name
+                LastFolderinSUBdir = GlobalFile.Directory.Name
+                ErrorFileFullName = foundFile
+                ErrorFileName = FoundFileName
+                PageCount = 0
+                CSV_Array = Nothing
+                WriteToLogFile("Getting file " & FoundFileName)
+                If Not FileTypes.Contains(Right(UCase(FoundFileName), 3)) Then
+                    WriteToLogFile(FoundFileName & " Has wrong filetype")
+                    If MoveWrongFileType = "1" Then MoveFailurefiles(FoundFileName & " Has wrong filetype")
+                    Continue For
+                End If
+                If MaxFileSize <> 0 And GlobalFile.Length > MaxFileSize Then
+                    WriteToLogFile(FoundFileName & " is larger than maxfilesize, send to error folder")
+                    MoveFailurefiles(FoundFileName & " is larger than maxfilesize")
+                    Continue For
+                End If
+                If MinFileSize <> 0 And GlobalFile.Length < MinFileSize Then
+                    WriteToLogFile(FoundFileName & " is smaller than minfilesize, send to error folder")
+                    MoveFailurefiles(FoundFileName & " is smaller than minfilesize")
+                    Continue For
+                End If
+                File_CreationTime = GlobalFile.CreationTime.Date
+                File_Name = FoundFileName
+
+                If BatchPer = "Pass" Then
+                    If CBool(NewBatchSubfolder) And Not LastFolderinSUBdir = SubFolderChangeCreate Then
+                        CloseTheBatch()
+                        SubFolderChangeCreate = LastFolderinSUBdir
+                    End If
+                    If BatchCreated = "1" And MaxDocumentInBatch <> 0 Then
+                        If m_oBatch.DocumentCount >= MaxDocumentInBatch And oDocument.PageCount > 0 Then
+                            WriteToLogFile("batch reached maximum number of documents of " & MaxDocumentInBatch & " then create another")
+                            CloseTheBatch()
+                        End If
+                    End If
+                End If
+                If CBool(CSVfile) Then CSVsplitARRAY(foundFile)
+
+                Try
+                    NewDocument = True
+                    If Split And Not UCase(FoundFileName).EndsWith("PDF") Then
+                        Using MultipageImage As System.Drawing.Image = System.Drawing.Image.FromFile(foundFile)
+                            For si As Integer = 0 To MultipageImage.GetFrameCount(FrameDimension.Page) - 1
+                                MultipageImage.SelectActiveFrame(FrameDimension.Page, si)
+                                Dim tmpFilePath As String = WorkingFolder & "\TMP\" & System.Guid.NewGuid.ToString("N") & ".tif"
+                                Using Frame As New Bitmap(MultipageImage)
+                                    Frame.Save(Replace(tmpFilePath, "\", "/"), ImageFormat.Tiff)
+                                End Using
+                                Dim SepSheet As Boolean = GetBarcodeFromSepSheet(tmpFilePath) = "1234567890"
+                                If SepSheet Then NewDocument = True
+                                If KeepSheet Or Not SepSheet Then ImportPages(tmpFilePath)
+                                My.Computer.FileSystem.DeleteFile(tmpFilePath)
+                            Next
+                        End Using
+                    Else
+                        ImportPages(foundFile)
+                    End If
+                    WriteToLogFile(PageCount & " pages imported from " & FoundFileName)
+                Catch ex As Exception
+                    ' Pages already imported stay in their batch; the file goes to the error folder.
+                    WriteToLogFile("ERROR: " & ex.Message)
+                    MoveFailurefiles(ex.Message)
+                    If Not BatchPer = "Pass" Then CloseTheBatch()
+                    Continue For
+                End Try
+
+                If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpYesNo", Nothing) = "1" Then
+                    WriteToLogFile("Backup file " & FoundFileName & " to backup folder " & BackUpFolder)
+                    Try
+                        My.Computer.FileSystem.MoveFile(foundFile, BackUpFolder & ProfileName & "\" & FoundFileName)
+                    Catch ex As Exception
+                        Dim elog1 As New EventLog(sLog, sMachine, sSource)
+                        elog1.WriteEntry(ex.Message, EventLogEntryType.Error, 7006)
+                        WriteToLogFile("ERROR: " & ex.Message)
+                        MoveFilesToTMP(foundFile, FoundFileName)
+                    End Try
+                Else
+                    Try
+                        My.Computer.FileSystem.DeleteFile(foundFile)
+                        WriteToLogFile("Delete file " & FoundFileName)
+                    Catch ex As Exception
+                        WriteToLogFile("ERROR: " & ex.Message)
+                        MoveFilesToTMP(foundFile, FoundFileName)
+                    End Try
+                End If
+
+                If CBool(CSVfile) Then
+                    Dim CSVsidecar As String = Left(foundFile, Len(foundFile) - 4) & "." & CSV_FileExtension
+                    Try
+                        If CSV_FileDelMove = "1" Then
+                            WriteToLogFile("Backup " & CSVsidecar & " to backup folder " & BackUpFolder)
+                            My.Computer.FileSystem.MoveFile(CSVsidecar, BackUpFolder & ProfileName & "\" & My.Computer.FileSystem.GetName(CSVsidecar))
+                        Else
+                            WriteToLogFile("Delete CSV file " & CSVsidecar)
+                            My.Computer.FileSystem.DeleteFile(CSVsidecar)
+                        End If
+                    Catch ex As Exception
+                        WriteToLogFile("ERROR: " & ex.Message)
+                    End Try
+                End If
+
+                If Statistics = "1" Then
+                    WriteToLogFile("Statistics = 1, add statistics to DB")
+                    StatisticsWrite(Now.Date, Format(Now, "HH:mm"), ProfileName, BatchName, Path, FoundFileName, PageCount)
+                End If
+                If Not BatchPer = "Pass" Then CloseTheBatch()
+            Next
+            CloseTheBatch()
+            SubFolderChangeCreate = ""
+            PageCount = 0
+            CSV_Array = Nothing
+        Catch ex As Exception
+            WriteToLogFile("ERROR: " & ex.Message)
+            If Err.Number = "91" Then WriteToLogFile("No more files in folder")
+            CloseTheBatch()
+        End Try
     End Sub
 
     Function PDFsecCheck(ByVal FullFilename As String) As String
@@ -2155,9 +2337,18 @@ NextFile9:
         Return "BW"
     End Function
 
+    ''' <summary>The text of the barcode on the page image tifPath, "" when it holds none.</summary>
     Function GetBarcodeFromSepSheet(ByVal tifPath As String) As String
-        WriteToLogFile("GetBarcodeFromSepSheet is not written yet")
-        Return ""
+        Try
+            Using PageImage As New Bitmap(Replace(tifPath, "\", "/"))
+                Dim Result = New ZXing.BarcodeReader().Decode(PageImage)
+                If Result Is Nothing Then Return ""
+                Return Result.Text
+            End Using
+        Catch ex As Exception
+            WriteToLogFile("ERROR: " & ex.Message)
+            Return ""
+        End Try
     End Function
 
 End Class

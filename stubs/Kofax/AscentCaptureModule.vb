@@ -126,7 +126,7 @@ Namespace Kofax.AscentCaptureModule
                     count = Regex.Matches(pdf, "/Type\s*/Page[^s]").Count
                 Case ".tif", ".tiff", ".jpg", ".jpeg", ".bmp", ".png", ".gif"
                     Try
-                        Using img = Image.FromFile(FileName)
+                        Using img = Image.FromFile(FileName.Replace("\"c, "/"c))
                             count = If(img.RawFormat.Equals(ImageFormat.Tiff), img.GetFrameCount(FrameDimension.Page), 1)
                         End Using
                     Catch ex As Exception

@@ -2206,6 +2206,7 @@ NextFile9:
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(Path, s, "*-AIRN-*")
                 GlobalFile = My.Computer.FileSystem.GetFileInfo(foundFile)
                 If GlobalFile.Directory.Name = "TMP" Then Continue For
+                If CBool(CSVfile) AndAlso foundFile.ToLower.EndsWith("." & CSV_FileExtension.ToLower) Then Continue For ' the sidecar goes with its file
                 Dim FoundFileName As String = GlobalFile.Name
                 LastFolderinSUBdir = GlobalFile.Directory.Name
                 ErrorFileFullName = foundFile

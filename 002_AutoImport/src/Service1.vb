@@ -2140,21 +2140,6 @@ NextFile9:
         WriteToLogFile("File_separation is not written yet")
     End Sub
 
-    Function PDFsecCheck(ByVal FullFilename As String) As String
-        WriteToLogFile("PDFsecCheck is not written yet")
-        Return "NOT secured"
-    End Function
-
-    Function LoopPDFpasswordList(ByVal FullFilename As String) As String
-        WriteToLogFile("LoopPDFpasswordList is not written yet")
-        Return Nothing
-    End Function
-
-    Function CheckInkCoverageForPagesONE(ByVal FullFilename As String) As String
-        WriteToLogFile("CheckInkCoverageForPagesONE is not written yet")
-        Return "BW"
-    End Function
-
     Function GetBarcodeFromSepSheet(ByVal tifPath As String) As String
         WriteToLogFile("GetBarcodeFromSepSheet is not written yet")
         Return ""

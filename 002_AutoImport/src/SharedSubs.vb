@@ -484,6 +484,71 @@ skip:
             WriteToLogFile("ERROR: " & ex.Message)
         End Try
     End Sub
+    ''' <summary>
+    ''' "NOT secured" for a PDF that opens with full permissions, "Password Protected" when a user password
+    ''' is needed to open it, "Secured" when it opens but carries restrictions.
+    ''' </summary>
+    Public Function PDFsecCheck(ByVal FullFilename As String) As String
+        Try
+            Using reader As PdfReader = New PdfReader(FullFilename)
+                If Not reader.IsEncrypted() Or reader.IsOpenedWithFullPermissions Then Return "NOT secured"
+                WriteToLogFile("PDF opens but carries restrictions: " & FullFilename)
+                Return "Secured"
+            End Using
+        Catch ex As iTextSharp.text.exceptions.BadPasswordException
+            Return "Password Protected"
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The password of the list WorkingFolder\PDFpasswordList.txt (one password a line) that opens the PDF,
+    ''' or Nothing when none does.
+    ''' </summary>
+    Public Function LoopPDFpasswordList(ByVal FullFilename As String) As String
+        Try
+            For Each Password As String In File.ReadAllLines(WorkingFolder & "\PDFpasswordList.txt")
+                Try
+                    Using reader As PdfReader = New PdfReader(FullFilename, System.Text.Encoding.UTF8.GetBytes(Password))
+                        WriteToLogFile("A password of the list opens " & FullFilename)
+                        Return Password
+                    End Using
+                Catch ex As iTextSharp.text.exceptions.BadPasswordException
+                End Try
+            Next
+        Catch ex As Exception
+            WriteToLogFile("ERROR: " & ex.Message)
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' "COLOR" when the first page has more than 3 % of colour (cyan, magenta and yellow) ink as Ghostscript's
+    ''' inkcov device measures it, "InUse" when the file cannot be opened because it is being written, else "BW".
+    ''' </summary>
+    Public Function CheckInkCoverageForPagesONE(ByVal FullFilename As String) As String
+        Try
+            File.Open(FullFilename, FileMode.Open, FileAccess.Read, FileShare.None).Dispose()
+        Catch ex As IOException
+            WriteToLogFile("File is in use: " & ex.Message)
+            Return "InUse"
+        End Try
+        Dim GS_command As System.Diagnostics.Process = New System.Diagnostics.Process
+        GS_command.StartInfo.FileName = WorkingFolder & "\gswin32c.exe"
+        GS_command.StartInfo.Arguments = " -q -dNOPAUSE -dBATCH -dFirstPage=1 -dLastPage=1 -sDEVICE=inkcov -sOutputFile=- -f """ & FullFilename & """"
+        GS_command.StartInfo.UseShellExecute = False
+        GS_command.StartInfo.RedirectStandardOutput = True
+        GS_command.StartInfo.CreateNoWindow = True
+        GS_command.Start()
+        Dim Output As String = GS_command.StandardOutput.ReadToEnd()
+        GS_command.WaitForExit()
+        GS_command.Dispose()
+        ' One line a page: "C M Y K CMYK OK", each the share of the page the ink covers.
+        Dim Ink() As String = Output.Split(vbLf).First(Function(l) l.Contains("CMYK")).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        WriteToLogFile("Ink coverage of page 1 (C M Y K): " & String.Join(" ", Ink))
+        If Val(Ink(0)) + Val(Ink(1)) + Val(Ink(2)) > 0.03 Then Return "COLOR"
+        Return "BW"
+    End Function
+
     Public Sub DeleteSubfoldersFunction(ByVal RootPath As String)
         Dim FolderTime As DateTime = Now.AddMinutes(1)
         For Each SubFolder In Directory.GetDirectories(RootPath, "*", SearchOption.AllDirectories)

@@ -249,10 +249,10 @@ Public Class Service1
             'If the filename is longer then the limit
             '---------------------------------------------------------------
             If CSV_myGUID.Length > FileLength Then
-                ' Right keeps the last FileLength characters, so the front of the name (owner
-                ' prefix and start of the GUID part) is cut and the kept original name survives.
-                ' Example: a 70-character name with FileLength 50 loses its first 20 characters.
-                CSV_myGUID = Right(CSV_myGUID, FileLength)
+                ' Left keeps the first FileLength characters: the owner prefix and -AIRN-, which
+                ' the import routines look for, stay and the end of the kept original name is cut.
+                ' Example: a 70-character name with FileLength 50 loses its last 20 characters.
+                CSV_myGUID = Left(CSV_myGUID, FileLength)
                 WriteToLogFile("File is longer than " & FileLength & " char and is renamed to " & CSV_myGUID)
 
             End If
@@ -325,7 +325,7 @@ Public Class Service1
                                 ' the steps below.
                                 Dim PNGimage As System.Drawing.Image = System.Drawing.Image.FromFile(foundFile)
                                 WriteToLogFile("Convert PNG to TIF")
-                                PNGimage.Save(File_DirectoryName & "\" & CSV_myGUID & ".TIF", ImageFormat.Tiff)
+                                PNGimage.Save((File_DirectoryName & "\" & CSV_myGUID & ".TIF").Replace("\", "/"), ImageFormat.Tiff)
                                 PNGimage.Dispose()
                                 My.Computer.FileSystem.DeleteFile(foundFile)
                                 GoTo NextAttachement
@@ -611,8 +611,13 @@ SecondCheck:
                                 WriteToLogFile("Convert or Move PDF = Move")
                                 ' With the Move option, a colour PDF is handed to MoveFailurefiles
                                 ' and not renamed.
-                                MoveFailurefiles("Move Color PDF instead of convert")
-                                GoTo NextAttachement
+                                Dim MoveColor As String = CheckInkCoverageForPagesONE(File_DirectoryName & "\" & FoundFileName)
+                                If MoveColor = "COLOR" Then
+                                    ErrorFileFullName = foundFile
+                                    ErrorFileName = FoundFileName
+                                    MoveFailurefiles("Move Color PDF instead of convert")
+                                End If
+                                If MoveColor <> "BW" Then GoTo NextAttachement
                             End If
                         End If
                     Else
@@ -866,17 +871,17 @@ NextAttachement:
 
                 WriteToLogFile("Jump to rename files")
                 RenameFiles()
-                ' After renaming, only files whose names contain -AIRN- can be imported. A folder
-                ' with none is skipped.
-                If My.Computer.FileSystem.GetFiles(Path, s, "*-AIRN-*").Count < 1 Then
-                    WriteToLogFile("Folder empty - Jump over importing files")
-                    GoTo NextBatchinList
-                End If
-
                 ' DoNotImport is set by the FilesInFolder gate in RenameFiles. It is cleared here
                 ' so the skip applies only to this row.
                 If DoNotImport = "1" Then
                     DoNotImport = "0"
+                    GoTo NextBatchinList
+                End If
+
+                ' After renaming, only files whose names contain -AIRN- can be imported. A folder
+                ' with none is skipped.
+                If My.Computer.FileSystem.GetFiles(Path, s, "*-AIRN-*").Count < 1 Then
+                    WriteToLogFile("Folder empty - Jump over importing files")
                     GoTo NextBatchinList
                 End If
                 '----------------------------------------------
@@ -2073,6 +2078,16 @@ NextFile9:
                 Dim graph As Graphics = Graphics.FromImage(bmp)
                 graph.DrawImage(MyImage, New System.Drawing.Rectangle(0, 0, bmp.Width, bmp.Height), 0, 0, MyImage.Width, MyImage.Height, GraphicsUnit.Pixel)
                 graph.Dispose()
+                ' libgdiplus writes a TIFF's resolution only from the property items of an image read
+                ' from a file or stream: the frame is read back from PNG and given them.
+                Dim PNGstream As New MemoryStream()
+                bmp.Save(PNGstream, ImageFormat.Png)
+                bmp = New Bitmap(PNGstream)
+                For Each Tag As Integer In {&H11A, &H11B}
+                    Dim Resolution As PropertyItem = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(PropertyItem))
+                    Resolution.Id = Tag : Resolution.Type = 5 : Resolution.Len = 8 : Resolution.Value = BitConverter.GetBytes(ResizeDPI + (1L << 32))
+                    bmp.SetPropertyItem(Resolution)
+                Next
 
 
                 ' The first frame creates the file and later frames are appended with SaveAdd.
@@ -2081,7 +2096,7 @@ NextFile9:
 
                     MyImageNEW = bmp
 
-                    MyImageNEW.Save(SubDirPath & "\" & CSV_myGUID & FileExtension, info, parameters)
+                    MyImageNEW.Save((SubDirPath & "\" & CSV_myGUID & FileExtension).Replace("\", "/"), info, parameters)
                     WriteToLogFile("Save resized file")
                 Else
                     ' Add the other pages
@@ -2089,8 +2104,8 @@ NextFile9:
                     MyImageNEW.SaveAdd(bmp, parameters)
                 End If
 
-                ' Close the multiframe file
-                If i = MyImage.GetFrameCount(Drawing.Imaging.FrameDimension.Page) - 1 Then
+                ' Close the multiframe file; a single frame needs no Flush (libgdiplus has no SaveAdd)
+                If i > 0 And i = MyImage.GetFrameCount(Drawing.Imaging.FrameDimension.Page) - 1 Then
 
                     parameters.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.SaveFlag, CLng(EncoderValue.Flush))
                     MyImageNEW.SaveAdd(parameters)

@@ -397,7 +397,7 @@ skip:
         reader.Close()
 
 
-        If pageheight < 1200 Or pagewidth < 1200 Then Exit Sub
+        If pageheight < 1200 And pagewidth < 1200 Then Exit Sub
 
 
         Try

@@ -17,7 +17,7 @@ Public Class PreparationTests
     Public Sub Dispose() Implements IDisposable.Dispose
         ConvertFiles = "0" : unZIPenabled = "NO" : MoveWrongFileType = "0" : RecreatePDF = "0" : CheckPDF = "0" : CheckPDFmoveORdelete = "Move"
         CheckSecuredPDF = "NO" : CheckSecPDFmoveORbreak = "Move" : CheckModifiedTime = "0" : CheckColorPDF = "NO" : CheckColPDFconvertORmove = "Convert"
-        ResizeBigPDF = "0" : NormalizeONOFF = "0" : FileLength = 100 : DelChar = "" : DoNotImport = "0"
+        ResizeBigPDF = "0" : NormalizeONOFF = "0" : FileLength = 100 : DelChar = "" : DoNotImport = "0" : BatchCreated = "0"
         SetSetting("KeepFileName", "NO")
     End Sub
 

@@ -6,7 +6,7 @@
 Module Globals
     Public Const RegistryKey As String = "HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration"
 
-    Private Function Setting(Name As String, Optional DefaultValue As String = "") As String
+    Friend Function Setting(Name As String, Optional DefaultValue As String = "") As String
         Dim Value As Object = My.Computer.Registry.GetValue(RegistryKey, Name, Nothing)
         If Value Is Nothing Then Return DefaultValue
         Return CStr(Value)

@@ -69,7 +69,7 @@ Public Module Harness
     ''' <summary>Writes a value the code reads straight from the registry (MONO_REGISTRY_PATH is a temporary folder).</summary>
     Public Sub SetSetting(name As String, value As String)
         If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")) Then Throw New InvalidOperationException("Run the tests with MONO_REGISTRY_PATH set to a temporary folder.")
-        My.Computer.Registry.SetValue(Globals.RegistryKey, name, value)
+        My.Computer.Registry.SetValue(eMailService.Globals.RegistryKey, name, value)
     End Sub
 
     ''' <summary>Adds an enabled Batch1 row watching WF/in; more columns as "Column=value" SQL pairs.</summary>

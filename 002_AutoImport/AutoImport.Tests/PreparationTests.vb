@@ -35,7 +35,7 @@ Public Class PreparationTests
     End Function
 
     Private Function Reg(name As String) As String
-        Return CStr(My.Computer.Registry.GetValue(Globals.RegistryKey, name, Nothing))
+        Return CStr(My.Computer.Registry.GetValue(eMailService.Globals.RegistryKey, name, Nothing))
     End Function
 
     <Fact>

@@ -1,18 +1,11 @@
 ''' <summary>
 ''' Values shared by the whole service. Settings are read once from the registry key of the service,
 ''' each under the variable's own name; profile values are filled by StartImport from table Batch1;
-''' the rest are run-time values. Path is the watched folder of the current row: the code names
+''' the rest are run-time values. RegistryKey and Setting are eMailService's, as both services read the
+''' same key. Path is the watched folder of the current row: the code names
 ''' System.IO.Path in full where it means the class.
 ''' </summary>
 Module Globals
-    Public Const RegistryKey As String = "HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration"
-
-    Private Function Setting(Name As String, Optional DefaultValue As String = "") As String
-        Dim Value As Object = My.Computer.Registry.GetValue(RegistryKey, Name, Nothing)
-        If Value Is Nothing Then Return DefaultValue
-        Return CStr(Value)
-    End Function
-
     ' Settings
     Public WorkingFolder As String = Setting("WorkingFolder")
     Public LogPath As String = Setting("LogPath")

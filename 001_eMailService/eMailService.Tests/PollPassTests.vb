@@ -12,7 +12,7 @@ Public Class PollPassTests
         Using d As New Dovecot()
             Dim wf = NewWorkingFolder()
             Directory.CreateDirectory(wf & "/out")
-            d.Deliver("alice", "INBOX", MakeMail("One", "bob@example.com", Att("a.pdf", MakePdf("A"))))
+            d.Deliver("alice", "INBOX", MakeMail("One", "bob@example.com", Att("x.gz", {31, 139}), Att("a.pdf", MakePdf("A"))))
             d.Deliver("alice", "INBOX", MakeMail("Two", "bob@example.com", Att("b.pdf", MakePdf("B")), Att("c.txt", {65, 66})))
             AddPop3Profile(wf, d, "pop", 1, "secret")
             AddPop3Profile(wf, d, "off", 0, "wrong")

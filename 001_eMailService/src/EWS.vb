@@ -180,7 +180,7 @@ Public Class EWS
                                 WriteToLogFile("Not a correct attachment")
                                 MSGWithAttachments.IsRead = True
                                 'Set email to 'IsRead' if attachment is not a fileattachment
-                            ElseIf eMailattachmentFile.Contains(UCase(fileAttachment.Name.Substring(InStrRev(fileAttachment.Name, "."), 3))) Then
+                            ElseIf eMailattachmentFile.Contains(UCase(Mid(fileAttachment.Name, InStrRev(fileAttachment.Name, ".") + 1, 3))) Then
                                 WriteToLogFile("Try downloading file: " + fileAttachment.Name)
                                 Dim attachmentFileName As String
                                 If DownloadOption = "Attachments only" Then

@@ -184,6 +184,21 @@ Public Class Graph
                         End Try
                     End If
 
+                    If DownloadOption <> "Attachments only" Then
+                        TMPUIDfolder = Left(System.Guid.NewGuid.ToString, 10)
+                        Try
+                            WriteToLogFile("Save EML file to TMP\" & TMPUIDfolder & " folder")
+                            My.Computer.FileSystem.CreateDirectory(WorkingFolder & "\TMP\" & TMPUIDfolder)
+                            Dim inputStream = GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Content.GetAsync().GetAwaiter().GetResult()
+                            Using fileStream = New FileStream(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", FileMode.Create)
+                                inputStream.CopyTo(fileStream)
+                            End Using
+                            EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
+                        Catch ex As Exception
+                            WriteToLogFile("ERROR:" & ex.Message)
+                        End Try
+                    End If
+
 
                     ' Attachments are fetched with a separate blocking request for each message.
                     Dim mailattachments As List(Of Attachment) = GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Attachments.GetAsync().GetAwaiter().GetResult().Value

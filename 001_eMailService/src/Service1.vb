@@ -132,7 +132,7 @@ Public Class Service1
                                     WriteToLogFile("ERROR: " & ex.Message)
                                 End Try
                                 ' Download only attachments according to the list (for example .PDF, .TIF, .JPG etc.)
-                            ElseIf eMailattachmentFile.Contains(UCase(attachment.FileName.Substring(InStrRev(attachment.FileName, "."), 3))) Then
+                            ElseIf eMailattachmentFile.Contains(UCase(Mid(attachment.FileName, InStrRev(attachment.FileName, ".") + 1, 3))) Then
 
 
                                 WriteToLogFile("Try downloading file: " & attachment.FileName)
@@ -359,7 +359,7 @@ Public Class Service1
                                 End Try
 
                                 ' Download only attachments according to the list (for example .PDF, .TIF, .JPG etc.)
-                            ElseIf eMailattachmentFile.Contains(UCase(attachment.SafeFileName.Substring(InStrRev(attachment.SafeFileName, "."), 3))) Then
+                            ElseIf eMailattachmentFile.Contains(UCase(Mid(attachment.SafeFileName, InStrRev(attachment.SafeFileName, ".") + 1, 3))) Then
 
 
                                 WriteToLogFile("Try downloading file: " & attachment.SafeFileName)

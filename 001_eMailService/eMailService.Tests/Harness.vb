@@ -112,7 +112,8 @@ Public Module Harness
 End Module
 
 ''' <summary>
-''' A real Dovecot on 127.0.0.1 (POP3 and IMAP, plain text) with a temporary configuration and maildir;
+''' A real Dovecot on 127.0.0.1 (POP3 and IMAP, plain text; with certName also POP3 over TLS on Pop3sPort,
+''' with a self-signed certificate for that name) with a temporary configuration and maildir;
 ''' one user "alice" with password "secret". Stopped on Dispose.
 ''' </summary>
 Public Class Dovecot
@@ -120,22 +121,24 @@ Public Class Dovecot
     Public ReadOnly Dir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "dovecot-" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Public ReadOnly Pop3Port As Integer = FreePort()
     Public ReadOnly ImapPort As Integer = FreePort()
+    Public ReadOnly Pop3sPort As Integer = FreePort()
     Private ReadOnly Server As Process
 
-    Public Sub New(Optional extraUsers As String() = Nothing)
+    Public Sub New(Optional extraUsers As String() = Nothing, Optional certName As String = Nothing)
         Directory.CreateDirectory(Dir & "/mail")
+        If certName IsNot Nothing Then Run("openssl", "req -x509 -newkey rsa:2048 -nodes -subj /CN=" & certName & " -days 1 -keyout " & Dir & "/k.pem -out " & Dir & "/c.pem")
         Run("chmod", "777 " & Dir & " " & Dir & "/mail")
         Dim users = {"alice"}.Concat(If(extraUsers, {}))
         File.WriteAllLines(Dir & "/users", users.Select(Function(u) u & ":{PLAIN}secret:65534:65534::" & Dir & "/mail/" & u & "::"))
         File.WriteAllText(Dir & "/dovecot.conf", String.Join(vbLf, {
             "base_dir = " & Dir & "/run", "state_dir = " & Dir & "/state", "log_path = " & Dir & "/dovecot.log",
-            "protocols = imap pop3", "listen = 127.0.0.1", "ssl = no", "disable_plaintext_auth = no",
+            "protocols = imap pop3", "listen = 127.0.0.1", If(certName Is Nothing, "ssl = no", "ssl_cert = <" & Dir & "/c.pem" & vbLf & "ssl_key = <" & Dir & "/k.pem"), "disable_plaintext_auth = no",
             "auth_mechanisms = plain login", "first_valid_uid = 100", "pop3_uidl_format = %08Xu%08Xv",
             "mail_location = maildir:" & Dir & "/mail/%u",
             "passdb {", "driver = passwd-file", "args = scheme=PLAIN username_format=%u " & Dir & "/users", "}",
             "userdb {", "driver = passwd-file", "args = username_format=%u " & Dir & "/users", "}",
             "service imap-login {", "inet_listener imap {", "port = " & ImapPort, "}", "inet_listener imaps {", "port = 0", "}", "}",
-            "service pop3-login {", "inet_listener pop3 {", "port = " & Pop3Port, "}", "inet_listener pop3s {", "port = 0", "}", "}"}) & vbLf)
+            "service pop3-login {", "inet_listener pop3 {", "port = " & Pop3Port, "}", "inet_listener pop3s {", "port = " & If(certName Is Nothing, 0, Pop3sPort), "}", "}"}) & vbLf)
         Server = Process.Start(New ProcessStartInfo("dovecot", "-F -c " & Dir & "/dovecot.conf") With {.UseShellExecute = False})
         For i = 1 To 100
             Try

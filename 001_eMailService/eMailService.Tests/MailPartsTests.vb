@@ -74,18 +74,42 @@ Public Class MailPartsTests
     End Sub
 
     <Fact>
+    Public Sub MailStaysOnTheServerWhenItsBodyCannotBeSaved()
+        Using d As New Dovecot()
+            Dim wf = NewWorkingFolder()
+            File.WriteAllText(wf & "/TMP", "a file where the TMP folder belongs")
+            d.Deliver("alice", "INBOX", MakeMail("One", "bob@example.com", Att("a.pdf", MakePdf("A"))))
+            For Each profile In {"SRVtype='POP3',Port=" & d.Pop3Port & ",", "", "SRVtype='EWS',MailServer='imap://127.0.0.1:" & d.ImapPort & "',InboxFolder='Inbox',"}
+                Sql(wf & "/Batch.mdb", "DELETE FROM eMail")
+                AddImapProfile(wf, d, "p", profile & "DownloadOption='email only'")
+
+                NewService().StartDownload()
+
+                Assert.Equal(1, d.Count("alice", "INBOX"))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FailedMergeLeavesTmpInTheErrorFolderAndThePassGoesOn()
         Using d As New Dovecot()
             Dim wf = NewWorkingFolder()
             ' Dovecot numbers new mails in the order of their file names: the damaged one first.
             File.WriteAllBytes(d.Folder("alice", "INBOX") & "/new/1", MakeMail("Bad", "bob@example.com", Att("bad.pdf", {37, 80, 68, 70, 45, 49})))
             File.WriteAllBytes(d.Folder("alice", "INBOX") & "/new/2", MakeMail("Good", "bob@example.com", Att("good.pdf", MakePdf("G"))))
+            File.WriteAllBytes(d.Folder("alice", "INBOX") & "/new/3", MakeMail("Bad TIF", "bob@example.com", Att("bad.tif", {73, 73, 42, 0})))
             AddImapProfile(wf, d, "imap", "DownloadOption='email and attachments in one file (email first page)'")
             Directory.CreateDirectory(wf & "/Errors")
 
             NewService().StartDownload()
 
-            Assert.Contains(Directory.GetFiles(Directory.GetDirectories(wf & "/Errors").Single(Function(f) f.EndsWith("/1"))), Function(f) f.EndsWith("bad.pdf"))
+            Dim failed = Directory.GetFiles(Directory.GetDirectories(wf & "/Errors").Single(Function(f) f.EndsWith("/1")))
+            Assert.Contains(failed, Function(f) f.EndsWith("bad.pdf"))
+            ' The unfinished merged file is closed.
+            Using New FileStream(failed.Single(Function(f) f.EndsWith("Merged.pdf")), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            End Using
+            ' A TIF that cannot be turned into PDF is kept.
+            Assert.Contains(Directory.GetFiles(Directory.GetDirectories(wf & "/Errors").Single(Function(f) f.EndsWith("/3"))), Function(f) f.EndsWith("bad.tif"))
             Assert.Equal("B,G1", Pages(wf & "/out/" & OutFiles(wf).Single()))
             Assert.Equal(0, d.Count("alice", "INBOX"))
         End Using

@@ -63,6 +63,43 @@ Public Class PollPassTests
     End Sub
 
     <Fact>
+    Public Sub SelfSignedCertificateIsAcceptedOnlyForTheServersName()
+        Using d As New Dovecot(certName:="127.0.0.1")
+            Dim wf = NewWorkingFolder()
+            d.Deliver("alice", "INBOX", MakeMail("One", "bob@example.com"))
+            AddImapProfile(wf, d, "pop", "SRVtype='POP3',SSL=1,Port=" & d.Pop3sPort)
+            Globals.AcceptSelfSigned = "1"
+
+            NewService().StartDownload()
+
+            Assert.Equal(0, d.Count("alice", "INBOX"))
+
+            ' Mono reports only the chain error of an untrusted certificate, so a name mismatch is put to the handler itself.
+            Dim e = CType(Activator.CreateInstance(GetType(Limilabs.Client.ServerCertificateValidateEventArgs), BindingFlags.Instance Or BindingFlags.NonPublic, Nothing,
+                {New Security.Cryptography.X509Certificates.X509Certificate2(d.Dir & "/c.pem"), Net.Security.SslPolicyErrors.RemoteCertificateChainErrors Or Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch}, Nothing), Limilabs.Client.ServerCertificateValidateEventArgs)
+            GetType(Service1).GetMethod("ValidateCertificate", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(NewService(), {Nothing, e})
+            Assert.False(e.IsValid)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MailTraceLogIsClosedAfterEachProfile()
+        Using d As New Dovecot()
+            Dim wf = NewWorkingFolder()
+            AddImapProfile(wf, d, "imap")
+            AddImapProfile(wf, d, "pop", "SRVtype='POP3',Port=" & d.Pop3Port)
+            Globals.LoggingForemail = "1"
+            Dim listeners = Trace.Listeners.Count
+
+            NewService().StartDownload()
+
+            Assert.Equal(listeners, Trace.Listeners.Count)
+            Assert.Equal(2, Directory.GetFiles(wf & "/Logs", "*TraceLog.log").Length)
+            Globals.LoggingForemail = "0"
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StartStopAndLogFile()
         Dim wf = NewWorkingFolder()
         Dim s = NewService()

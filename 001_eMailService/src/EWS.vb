@@ -67,7 +67,8 @@ Public Class EWS
                 Case "Seen"
                     itemFilter = New SearchFilter.IsEqualTo(EmailMessageSchema.IsRead, True)
                 Case "Flagged"
-                    itemFilter = New SearchFilter.IsEqualTo(ItemSchema.Flag, True)
+                    ' Flag is a complex property: the search asks for PidTagFlagStatus 2 (flagged).
+                    itemFilter = New SearchFilter.IsEqualTo(New ExtendedPropertyDefinition(&H1090, MapiPropertyType.Integer), 2)
                 Case Else
                     itemFilter = ""
             End Select
@@ -159,6 +160,8 @@ Public Class EWS
                         EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                     Catch ex As Exception
                         WriteToLogFile("ERROR:" & ex.Message)
+                        ' The mail stays on the server for the next pass.
+                        Continue For
                     End Try
                 End If
 
@@ -179,6 +182,7 @@ Public Class EWS
                             If Not TypeOf (attach) Is FileAttachment Then
                                 WriteToLogFile("Not a correct attachment")
                                 MSGWithAttachments.IsRead = True
+                                MSGWithAttachments.Update(ConflictResolutionMode.AlwaysOverwrite)
                                 'Set email to 'IsRead' if attachment is not a fileattachment
                             ElseIf eMailattachmentFile.Contains(UCase(Mid(fileAttachment.Name, InStrRev(fileAttachment.Name, ".") + 1, 3))) Then
                                 WriteToLogFile("Try downloading file: " + fileAttachment.Name)

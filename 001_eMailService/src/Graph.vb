@@ -117,15 +117,17 @@ Public Class Graph
             For Each item As Message In mails
                 ' Holds the paths of this message's staged attachments for the merge step.
                 Dim AllAttachmentFiles As New ArrayList
+                ' False once an attachment could not be saved: the message is then not deleted.
+                Dim AllAttachmentsSaved As Boolean = True
 
                 ' Errors are caught per message, so a failure skips the rest of that message's
                 ' steps while the loop goes on to the next message.
                 Try
                     WriteToLogFile("isRead: " & item.IsRead.ToString)
                     WriteToLogFile("Set email to read")
-                    ' The message is marked read before any processing, so one that fails later is
-                    ' not fetched again under the "Unseen" filter.
-                    Await GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).PatchAsync(New Message() With {.IsRead = True})
+                    ' Unless DoNotSetEmailToSeen is "1", the message is marked read before any
+                    ' processing, so one that fails later is not fetched again under the "Unseen" filter.
+                    If DoNotSetEmailToSeen <> "1" Then Await GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).PatchAsync(New Message() With {.IsRead = True})
 
                     ' A missing subject is stored as the text "Nothing", so later uses of
                     ' OutgoingSMTPsubject always get text.
@@ -151,9 +153,9 @@ Public Class Graph
                     WriteToLogFile("Get bodytext")
                     OutgoingSMTPbody = item.Body.Content
 
-                    ' Only the first 25 characters of the Graph message ID are kept, and they name
-                    ' the _BODY.pdf path used in the merge.
-                    MailUID = Left(item.Id, 25)
+                    ' The Graph message ID names the _BODY.pdf path used in the merge; IDs of one
+                    ' mailbox share a long prefix, so the whole ID is kept.
+                    MailUID = item.Id
 
                     ' AF pairs each attachment name with an OK or NG status and is passed to the
                     ' templated auto-reply.
@@ -172,11 +174,12 @@ Public Class Graph
                             ' as yyyyMMdd_, then the myGUID() value, then .eml.
                             Dim newFileSave = String.Format(BackUpeMailPath & emailProfileName & "\" & Format(Date.Now, "yyyyMMdd_") & myGUID() & ".eml")
                             'download the mail as a .eml (https://stackoverflow.com/questions/68395069/is-it-possible-to-create-eml-file-for-email-message-using-ms-graph-mail-api)
-                            Dim inputStream = GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Content.GetAsync().GetAwaiter().GetResult()
-                            ' The MIME content stream is copied unchanged, so the .eml holds the
-                            ' whole message, including its attachments.
-                            Using fileStream = New FileStream(newFileSave, FileMode.Create)
-                                inputStream.CopyTo(fileStream)
+                            Using inputStream = GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Content.GetAsync().GetAwaiter().GetResult()
+                                ' The MIME content stream is copied unchanged, so the .eml holds the
+                                ' whole message, including its attachments.
+                                Using fileStream = New FileStream(newFileSave, FileMode.Create)
+                                    inputStream.CopyTo(fileStream)
+                                End Using
                             End Using
                             WriteToLogFile("Backup email to disk")
                         Catch ex As Exception
@@ -189,13 +192,16 @@ Public Class Graph
                         Try
                             WriteToLogFile("Save EML file to TMP\" & TMPUIDfolder & " folder")
                             My.Computer.FileSystem.CreateDirectory(WorkingFolder & "\TMP\" & TMPUIDfolder)
-                            Dim inputStream = GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Content.GetAsync().GetAwaiter().GetResult()
-                            Using fileStream = New FileStream(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", FileMode.Create)
-                                inputStream.CopyTo(fileStream)
+                            Using inputStream = GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Content.GetAsync().GetAwaiter().GetResult()
+                                Using fileStream = New FileStream(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", FileMode.Create)
+                                    inputStream.CopyTo(fileStream)
+                                End Using
                             End Using
                             EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR:" & ex.Message)
+                            ' The message stays in the mailbox.
+                            Continue For
                         End Try
                     End If
 
@@ -278,6 +284,7 @@ Public Class Graph
 
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & Attachment.Name & " could not be saved, something wrong with the file")
+                            AllAttachmentsSaved = False
                         End Try
                         WriteToLogFile("Get next attachment")
                     Next
@@ -317,15 +324,15 @@ Public Class Graph
                     End If
 
                     ' A true emailDeleteMove moves the message to the folder ID read at the start
-                    ' of the pass, and false deletes it. A failure here sets ReadyForNextRow but
-                    ' does not stop the auto-reply step.
+                    ' of the pass, and false deletes it once all its attachments are saved. A
+                    ' failure here is logged and does not stop the auto-reply step.
                     Try
 
                         If emailDeleteMove Then
                             WriteToLogFile("Move email to other folder: " & emailDeleteMoveBox) 'movebox
 
                             Await GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).Move.PostAsync(New Microsoft.Graph.Users.Item.Messages.Item.Move.MovePostRequestBody With {.DestinationId = MoveToFolderID})
-                        Else
+                        ElseIf AllAttachmentsSaved Then
                             'perform delete
                             WriteToLogFile("Delete email from server")
                             GraphServiceClient.Users(SharedMailboxEmail).Messages(item.Id).DeleteAsync().GetAwaiter().GetResult()
@@ -333,7 +340,6 @@ Public Class Graph
 
                     Catch ex As Exception
                         WriteToLogFile("ERROR: " & ex.Message)
-                        ReadyForNextRow = "1"
                     End Try
 
 

@@ -10,6 +10,7 @@ Public Class MergePDF
     ''' <param name="sourceFiles">Pdf files to be merged.</param>
     Public Shared Sub MergeFiles(ByVal destinationFile As String, ByVal sourceFiles As String())
         Dim reader As List(Of PdfReader) = New List(Of PdfReader)()
+        Dim output As FileStream = Nothing
 
         Try
             Dim f As Integer = 0
@@ -18,7 +19,8 @@ Public Class MergePDF
             ' The output starts at the size of the first source page, and every page resets its
             ' size before NewPage.
             Dim document As Document = New Document(reader(f).GetPageSizeWithRotation(1))
-            Dim writer As PdfWriter = PdfWriter.GetInstance(document, New FileStream(destinationFile, FileMode.Create))
+            output = New FileStream(destinationFile, FileMode.Create)
+            Dim writer As PdfWriter = PdfWriter.GetInstance(document, output)
             document.Open()
             Dim cb As PdfContentByte = writer.DirectContent
             Dim [to] As PdfImportedPage
@@ -64,6 +66,7 @@ Public Class MergePDF
             Next
         Catch ex As Exception
             SharedSubs.WriteToLogFile(ex.Message)
+            If output IsNot Nothing Then output.Close()
             For i As Integer = 0 To reader.Count - 1
                 reader(i).Close()
             Next

@@ -25,9 +25,11 @@ Public Class Service1
     End Sub
     Public Sub POP3download()
 
+        Dim TraceListener As MyListener = Nothing
         If LoggingForemail = "1" Then
             Log.Enabled = True
-            Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log"))
+            TraceListener = New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-POP3TraceLog.log")
+            Trace.Listeners.Add(TraceListener)
             Trace.AutoFlush = True
         End If
         Try
@@ -110,6 +112,8 @@ Public Class Service1
                             EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & ex.Message)
+                            ' The mail stays on the server for the next pass.
+                            Continue For
                         End Try
 
                     End If
@@ -219,13 +223,16 @@ Public Class Service1
         End Try
         WriteToLogFile("Call delete old files")
         DeleteOldFiles()
+        If TraceListener IsNot Nothing Then Trace.Listeners.Remove(TraceListener) : TraceListener.Close()
     End Sub
 
     Public Sub iMAPdownload()
 
+        Dim TraceListener As MyListener = Nothing
         If LoggingForemail = "1" Then
             Log.Enabled = True
-            Trace.Listeners.Add(New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log"))
+            TraceListener = New MyListener(LogPath & Now.Year & "-" & Now.Month & "-" & Now.Day & "-iMAPTraceLog.log")
+            Trace.Listeners.Add(TraceListener)
             Trace.AutoFlush = True
         End If
         Try
@@ -336,6 +343,8 @@ Public Class Service1
                             EML2pdf(WorkingFolder & "\TMP\" & TMPUIDfolder & "\mail.eml", WorkingFolder & "\TMP\" & TMPUIDfolder)
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & ex.Message)
+                            ' The mail stays on the server for the next pass.
+                            Continue For
                         End Try
 
                     End If
@@ -489,11 +498,12 @@ Public Class Service1
         End Try
         WriteToLogFile("Call deleteOldFiles")
         DeleteOldFiles()
+        If TraceListener IsNot Nothing Then Trace.Listeners.Remove(TraceListener) : TraceListener.Close()
     End Sub
 
     Private Sub ValidateCertificate(ByVal sender As Object, ByVal e As ServerCertificateValidateEventArgs)
         Dim _subjectName As String = e.Certificate.Subject
-        If (e.SslPolicyErrors And Not (System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors Or System.Net.Security.SslPolicyErrors.RemoteCertificateNameMismatch)) = System.Net.Security.SslPolicyErrors.None Then
+        If (e.SslPolicyErrors And Not System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) = System.Net.Security.SslPolicyErrors.None Then
             e.IsValid = True
         Else
             e.IsValid = False
@@ -509,7 +519,8 @@ Public Class Service1
         ' if not do not import
         If ImportBetweenEmail = "1" Then
             WriteToLogFile("ImportBetween = 1, check if time is between")
-            If Now.TimeOfDay > ImportBetweenStartEmail.TimeOfDay And Now.TimeOfDay < ImportBetweenEndEmail.TimeOfDay Then
+            ' A window whose end lies before its start runs across midnight.
+            If (Now.TimeOfDay > ImportBetweenStartEmail.TimeOfDay And Now.TimeOfDay < ImportBetweenEndEmail.TimeOfDay) Or (ImportBetweenStartEmail.TimeOfDay > ImportBetweenEndEmail.TimeOfDay And (Now.TimeOfDay > ImportBetweenStartEmail.TimeOfDay Or Now.TimeOfDay < ImportBetweenEndEmail.TimeOfDay)) Then
                 WriteToLogFile("Time is: " & Now.TimeOfDay.ToString)
                 WriteToLogFile("Import is between " & ImportBetweenStartEmail.TimeOfDay.ToString & " and " & ImportBetweenEndEmail.TimeOfDay.ToString & " Continue import")
             Else
@@ -611,6 +622,7 @@ Public Class Service1
             Dim EventLogdetect As EventLog = New EventLog(sLog, sMachine, sSource)
             EventLogdetect.WriteEntry(ex.Message, EventLogEntryType.Error, 8002)
             WriteToLogFile("ERROR: " & ex.Message)
+            If adocon IsNot Nothing Then adocon.Close()
             CheckStartOK = "1"
         End Try
 

@@ -48,7 +48,7 @@ Module SharedSubs
             Dim StringLenght As String
             StringLenght = InStr(Globals.OutgoingSMTPtoAddress, "@")
             Dim EmailDoamin As String = Mid(Globals.OutgoingSMTPtoAddress, StringLenght + 1, Len(Globals.OutgoingSMTPtoAddress))
-            Dim EmailUser As String = Left(Globals.OutgoingSMTPtoAddress, Len(Globals.OutgoingSMTPtoAddress) - (Len(Globals.OutgoingSMTPtoAddress) - StringLenght + 1))
+            Dim EmailUser As String = Left(Globals.OutgoingSMTPtoAddress, Math.Max(0, Len(Globals.OutgoingSMTPtoAddress) - (Len(Globals.OutgoingSMTPtoAddress) - StringLenght + 1)))
 
             ' Replaces the last three characters with "txt", so "mail.eml" becomes "mail.txt".
             ' This assumes a three-letter extension.

@@ -29,12 +29,13 @@ Friend Module ReplyList
         Dim myDataSet As DataSet = New DataSet()
         SharedSubs.WriteToLogFile("fill Dataset")
         daList.Fill(myDataSet)
+        DIstReply.Close()
 
         SharedSubs.WriteToLogFile("Start getting index rows")
         For Each myRow As DataRow In myDataSet.Tables(0).Rows
-            ' The query already filters on the address, so this is a second, late-bound equality
-            ' check on the returned column. The first matching row ends the search.
-            If myRow("Reply_email") = email Then
+            ' The query already filters on the address, so this is a second check on the returned
+            ' column, without regard to case as the query's. The first matching row ends the search.
+            If LCase(myRow("Reply_email")) = LCase(email) Then
                 SharedSubs.WriteToLogFile("Reply email = " + email)
                 CheckReplyList = "True"
                 Return CheckReplyList
@@ -52,12 +53,14 @@ End Module
 Friend Module TIF2PDF
     ''' <summary>
     ''' Turns every page of a multi-page TIF into one A4 PDF page in the same folder, deletes the
-    ''' TIF and returns the PDF path.
+    ''' TIF and returns the PDF path; when that fails, returns the TIF's path.
     ''' </summary>
     Function ConvertToPDF(ByVal TIFfile As String) As Object
         Dim fullPath As String = System.IO.Path.GetDirectoryName(TIFfile)
         Dim filename As String = System.IO.Path.GetFileNameWithoutExtension(TIFfile)
         Dim counter As Integer = 0
+        Dim pdfStream As FileStream = Nothing
+        Dim mybmp As System.Drawing.Bitmap = Nothing
         Try
             SharedSubs.WriteToLogFile("Before converting TIF to PDF check if file exists")
             ' Finds a free PDF name by appending _1, _2 and so on. For scan.tif, with scan.pdf and
@@ -74,8 +77,9 @@ Friend Module TIF2PDF
             End If
             ' Zero margins let each image cover the whole A4 page.
             Dim mydoc As New iTextSharp.text.Document(iTextSharp.text.PageSize.A4, 0, 0, 0, 0)
-            Dim mywriter As iTextSharp.text.pdf.PdfWriter = iTextSharp.text.pdf.PdfWriter.GetInstance(mydoc, New FileStream(fullPath + "\" + filename + ".pdf", FileMode.Create))
-            Dim mybmp As New System.Drawing.Bitmap(TIFfile.Replace("\", "/"))
+            pdfStream = New FileStream(fullPath + "\" + filename + ".pdf", FileMode.Create)
+            Dim mywriter As iTextSharp.text.pdf.PdfWriter = iTextSharp.text.pdf.PdfWriter.GetInstance(mydoc, pdfStream)
+            mybmp = New System.Drawing.Bitmap(TIFfile.Replace("\", "/"))
             ' Each frame of the TIF becomes one PDF page.
             Dim pages As Integer = mybmp.GetFrameCount(System.Drawing.Imaging.FrameDimension.Page)
             Dim cb As iTextSharp.text.pdf.PdfContentByte
@@ -98,13 +102,15 @@ Friend Module TIF2PDF
             Next
             mydoc.Close()
             mybmp.Dispose()
+            ' The TIF is deleted only once its PDF is written.
+            File.Delete(TIFfile)
 
         Catch ex As Exception
             SharedSubs.WriteToLogFile("ERROR: Could not create PDF from TIF")
-        Finally
-            ' Runs whether conversion succeeded or not, so the TIF is deleted in both cases.
-            File.Delete(TIFfile)
-
+            If mybmp IsNot Nothing Then mybmp.Dispose()
+            If pdfStream IsNot Nothing Then pdfStream.Close()
+            ' The TIF is kept and its path returned, so the document is not lost.
+            Return TIFfile
         End Try
         Return fullPath + "\" + filename + ".pdf"
     End Function

@@ -969,9 +969,9 @@ NextBatchinList:
         If ImportBetween = "1" Then
             WriteToLogFile("ImportBetween = 1, check if time is between")
             ' Both bounds are exclusive and compared as times of day. Example with 07:00 to 18:00:
-            ' a tick at 12:00 imports, one at exactly 07:00:00 does not. The window is read as
-            ' lying within one day.
-            If Now.TimeOfDay > ImportBetweenStart.TimeOfDay And Now.TimeOfDay < ImportBetweenEnd.TimeOfDay Then
+            ' a tick at 12:00 imports, one at exactly 07:00:00 does not. A window whose end lies
+            ' before its start, such as 22:00 to 06:00, runs across midnight.
+            If (Now.TimeOfDay > ImportBetweenStart.TimeOfDay And Now.TimeOfDay < ImportBetweenEnd.TimeOfDay) Or (ImportBetweenStart.TimeOfDay > ImportBetweenEnd.TimeOfDay And (Now.TimeOfDay > ImportBetweenStart.TimeOfDay Or Now.TimeOfDay < ImportBetweenEnd.TimeOfDay)) Then
                 WriteToLogFile(Now.TimeOfDay.ToString & " is between " & ImportBetweenStart.TimeOfDay.ToString & " and " & ImportBetweenEnd.TimeOfDay.ToString & " start import")
 
             Else

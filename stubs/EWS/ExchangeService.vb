@@ -216,14 +216,29 @@ Namespace Microsoft.Exchange.WebServices.Data
         Public ReadOnly Property Name As String
     End Class
 
+    Public Enum MapiPropertyType
+        [Integer]
+    End Enum
+
+    ''' <summary>A MAPI property by its tag.</summary>
+    Public Class ExtendedPropertyDefinition
+        Inherits PropertyDefinition
+
+        Public Sub New(tag As Integer, mapiType As MapiPropertyType)
+            MyBase.New("0x" & Hex(tag))
+            Me.Tag = tag
+        End Sub
+
+        Public ReadOnly Property Tag As Integer
+    End Class
+
     Public Class FolderSchema
         Public Shared ReadOnly DisplayName As New PropertyDefinition("DisplayName")
     End Class
 
     Public Class ItemSchema
         Public Shared ReadOnly Subject As New PropertyDefinition("Subject"), ParentFolderId As New PropertyDefinition("ParentFolderId"),
-            MimeContent As New PropertyDefinition("MimeContent"), Attachments As New PropertyDefinition("Attachments"),
-            Flag As New PropertyDefinition("Flag")
+            MimeContent As New PropertyDefinition("MimeContent"), Attachments As New PropertyDefinition("Attachments")
     End Class
 
     Public Class EmailMessageSchema
@@ -251,15 +266,15 @@ Namespace Microsoft.Exchange.WebServices.Data
     Public MustInherit Class SearchFilter
         Friend Query As SearchQuery
 
-        ''' <summary>Only EmailMessageSchema.IsRead (\Seen) and ItemSchema.Flag (\Flagged).</summary>
+        ''' <summary>Only EmailMessageSchema.IsRead (\Seen) and PidTagFlagStatus 0x1090 (2 is \Flagged).</summary>
         Public Class IsEqualTo
             Inherits SearchFilter
 
             Public Sub New(propertyDefinition As PropertyDefinition, value As Object)
                 If propertyDefinition Is EmailMessageSchema.IsRead Then
                     Query = If(CBool(value), SearchQuery.Seen, SearchQuery.NotSeen)
-                ElseIf propertyDefinition Is ItemSchema.Flag Then
-                    Query = If(CBool(value), SearchQuery.Flagged, SearchQuery.NotFlagged)
+                ElseIf TypeOf propertyDefinition Is ExtendedPropertyDefinition AndAlso CType(propertyDefinition, ExtendedPropertyDefinition).Tag = &H1090 Then
+                    Query = If(CInt(value) = 2, SearchQuery.Flagged, SearchQuery.NotFlagged)
                 Else
                     Throw New NotSupportedException("SearchFilter.IsEqualTo: unsupported property " & propertyDefinition.Name)
                 End If

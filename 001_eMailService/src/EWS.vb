@@ -105,7 +105,7 @@ Public Class EWS
                 WriteToLogFile("Subject: " + OutgoingSMTPsubject)
                 WriteToLogFile("From: " + MSG.From.Address.ToString)
                 OutgoingSMTPtoAddress = MSG.From.Address
-                WriteToLogFile("Sent: " + CDate(MSG.DateTimeSent).ToString)
+                WriteToLogFile("Sent: " + MSG.DateTimeSent.ToString)
                 OutgoingSMTPsentdate = CStr(MSG.DateTimeSent)
                 For Each ToAddress As EmailAddress In MSG.ToRecipients
                     WriteToLogFile("To: " & ToAddress.Address.ToString)
@@ -121,7 +121,7 @@ Public Class EWS
                 OutgoingSMTPbody = Itm.Body
 
                 'Get number of attachments
-                AttacmentFileCount = CType(MSG.Attachments, ComplexPropertyCollection(Of Microsoft.Exchange.WebServices.Data.Attachment)).Count
+                AttacmentFileCount = MSG.Attachments.Count
                 WriteToLogFile("Attachment Count = " & AttacmentFileCount)
                 Dim objList As New AttachmentFiles With {
                     .FileNameHeader = "File Names",
@@ -176,7 +176,7 @@ Public Class EWS
                         WriteToLogFile("Attachment count is " & AttacmentFileCount & " continue get all files")
                         Dim MSGWithAttachments As EmailMessage = EmailMessage.Bind(Exservice, Itm.Id, New PropertySet(ItemSchema.Attachments))
 
-                        For Each attach As Microsoft.Exchange.WebServices.Data.Attachment In CType(MSGWithAttachments.Attachments, ComplexPropertyCollection(Of Microsoft.Exchange.WebServices.Data.Attachment))
+                        For Each attach As Microsoft.Exchange.WebServices.Data.Attachment In MSGWithAttachments.Attachments
 
                             Dim fileAttachment As FileAttachment = TryCast(attach, FileAttachment)
                             If Not TypeOf (attach) Is FileAttachment Then
@@ -278,7 +278,7 @@ Public Class EWS
             ' If DeleteMove=true check the backup folder for old emails
             ' and delete all emails that fit the criteria.
 
-            If CBool(emailDeleteMove) And CBool(eMailDelOldBackupFiles) Then
+            If emailDeleteMove And eMailDelOldBackupFiles Then
                 WriteToLogFile("Check backup folder for old email")
                 If DelBackupFilesDateTime = Nothing Or DelBackupFilesDateTime < Now.Date Then
                     'Check all the emails in the folder "Delete Move", delete all emails older than the configured number of days
@@ -309,7 +309,6 @@ Public Class EWS
 
     Public Shared Function FindFolderID(service As ExchangeService, FolderId As FolderId, DisplayName As String) As FolderId
 
-        Dim folderview As FolderId
         ' Instantiate a FolderView objects.
         Dim fvFolderView As New FolderView(500) With {
             .PropertySet = New PropertySet(BasePropertySet.IdOnly)
@@ -326,8 +325,7 @@ Public Class EWS
             ' Compare the specified folder name to the DisplayName
             ' property of each subfolder.
             If folder.DisplayName = DisplayName Then
-                folderview = folder.Id
-                Return folderview
+                Return folder.Id
             End If
         Next
         ' The specified folder name wasn't found, set the result to nothing

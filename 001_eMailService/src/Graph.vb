@@ -279,8 +279,6 @@ Public Class Graph
 
                                 AF.Items.Add(New AttachmentItem(Attachment.Name, AttachmentFileStatusNG))
                             End If
-                            Dim t As Type = Attachment.GetType
-                            Dim t2 As Type = GetType(Microsoft.Graph.Models.FileAttachment)
 
                         Catch ex As Exception
                             WriteToLogFile("ERROR: " & Attachment.Name & " could not be saved, something wrong with the file")

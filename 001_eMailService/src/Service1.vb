@@ -502,7 +502,6 @@ Public Class Service1
     End Sub
 
     Private Sub ValidateCertificate(ByVal sender As Object, ByVal e As ServerCertificateValidateEventArgs)
-        Dim _subjectName As String = e.Certificate.Subject
         If (e.SslPolicyErrors And Not System.Net.Security.SslPolicyErrors.RemoteCertificateChainErrors) = System.Net.Security.SslPolicyErrors.None Then
             e.IsValid = True
         Else

@@ -1006,7 +1006,6 @@ NextBatchinList:
             ' BatchNameFunction is called here and an empty result is only logged.
             If CStr(BatchNameFunction(BatchNaming, Nothing)) = "" Then
                 WriteToLogFile("Could not generate BatchName so BatchName is now: " & Now)
-                Dim BatchName1 As String = Now
             End If
             WriteToLogFile("Start getting all files on folder")
             'Start a loop to find all files that matches the type and start import

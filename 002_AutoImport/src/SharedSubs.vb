@@ -152,9 +152,7 @@ Module SharedSubs
     Public Sub RenameCSVfile(ByVal ORGfilename As String, ByVal NEWfilename As String)
         WriteToLogFile("Rename CSVfile")
         Dim CSV_FILE_FullPath_ORG As String
-        Dim CSV_FILE_FullPath_NEW As String
         CSV_FILE_FullPath_ORG = Left(ORGfilename, Len(ORGfilename) - 4) & "." & CSV_FileExtension
-        CSV_FILE_FullPath_NEW = Left(NEWfilename, Len(NEWfilename) - 4) & "." & CSV_FileExtension
         Try
             My.Computer.FileSystem.RenameFile(CSV_FILE_FullPath_ORG, CSV_myGUID & "." & CSV_FileExtension)
         Catch ex As Exception
@@ -421,10 +419,6 @@ skip:
                                 doc.Open()
                                 Dim cb As PdfContentByte = writer.DirectContent
                                 Dim totalPages As Integer = sourceReader.NumberOfPages
-                                Dim templateSrc As PdfImportedPage = writer.GetImportedPage(sourceReader, 1)
-                                Dim rect As iTextSharp.text.Rectangle = sourceReader.GetPageSizeWithRotation(1)
-                                Dim tWidth As Single = rect.Width
-                                Dim tHeight As Single = rect.Height
                                 Dim page As Integer
                                 For page = 1 To totalPages
                                     doc.NewPage()

@@ -8,24 +8,24 @@ Public Class EWS
 
         WriteToLogFile("Start EWS download from profile " & emailProfileName)
 
-        Dim exchversion As Integer
+        Dim exchversion As ExchangeVersion
         If EWSversion = "Exchange 2007 SP1" Then
-            exchversion = 0
+            exchversion = ExchangeVersion.Exchange2007_SP1
             WriteToLogFile("Exchange version = Exchange 2007 SP1")
         ElseIf EWSversion = "Exchange 2010" Then
-            exchversion = 1
+            exchversion = ExchangeVersion.Exchange2010
             WriteToLogFile("Exchange version = Exchange 2010")
         ElseIf EWSversion = "Exchange 2010 SP1" Then
-            exchversion = 2
+            exchversion = ExchangeVersion.Exchange2010_SP1
             WriteToLogFile("Exchange version = Exchange 2010 SP1")
         ElseIf EWSversion = "Exchange 2010 SP2" Then
-            exchversion = 3
+            exchversion = ExchangeVersion.Exchange2010_SP2
             WriteToLogFile("Exchange version = Exchange 2010 SP2")
         ElseIf EWSversion = "Exchange 2013" Then
-            exchversion = 4
+            exchversion = ExchangeVersion.Exchange2013
             WriteToLogFile("Exchange version = Exchange 2013")
         ElseIf EWSversion = "Exchange 2013 SP1" Then
-            exchversion = 5
+            exchversion = ExchangeVersion.Exchange2013_SP1
             WriteToLogFile("Exchange version = Exchange 2013 SP1")
         Else
             exchversion = ExchangeVersion.Exchange2013_SP1

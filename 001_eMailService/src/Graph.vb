@@ -25,8 +25,8 @@ Public Class Graph
     ''' </summary>
     Private Shared Function BuildGraphClient()
         WriteToLogFile("Building Graph Client")
-        Dim clientID = eMailServer 'enterprise application: the Uid found on the overview page 
-        Dim clientSecretid = eMailUsername 'userID 
+        Dim tenantID = eMailServer 'enterprise application: the Uid found on the overview page 
+        Dim clientID = eMailUsername 'userID 
         Dim clientsecret = eMailPassword 'password 
 
         ' The client credentials flow requires that you request the
@@ -34,7 +34,7 @@ Public Class Graph
         ' app registration in Azure. An administrator must grant consent
         ' to those permissions beforehand.
 
-        Dim credential As ClientSecretCredential = New Azure.Identity.ClientSecretCredential(clientID, clientSecretid, clientsecret)
+        Dim credential As ClientSecretCredential = New Azure.Identity.ClientSecretCredential(tenantID, clientID, clientsecret)
 
         GraphServiceClient = New Microsoft.Graph.GraphServiceClient(New Microsoft.Kiota.Authentication.Azure.AzureIdentityAuthenticationProvider(credential))
 

@@ -1,6 +1,6 @@
 Imports System.Net
 
-''' <summary>Job E10: auto-replies from the shipped templates, the do-not-reply list and the SMTP modes.</summary>
+''' <summary>Auto-replies from the shipped templates, the do-not-reply list and the SMTP modes.</summary>
 Public Class AutoReplyTests
     Implements IDisposable
 

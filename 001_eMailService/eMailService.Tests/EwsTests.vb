@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>Job E5: the EWS profile, whose mailbox is the test's Dovecot reached by the EWS stand-in over IMAP.</summary>
+''' <summary>The EWS profile, whose mailbox is the test's Dovecot reached by the EWS stand-in over IMAP.</summary>
 Public Class EwsTests
     Private Shared Sub AddEwsProfile(wf As String, d As Dovecot, inbox As String, filter As String, delMove As Integer, downloadOption As String)
         Sql(wf & "/Batch.mdb", String.Format("INSERT INTO eMail(ProfileName,SRVtype,MailServer,UserName,Password,FilePath,FileType,DownloadOption,InboxFolder,Filter,DelMove,DeleteMoveBox,DelOldBackupFiles,DelOldBackupDays) VALUES ('ews','EWS','imap://127.0.0.1:{0}','alice','secret','{1}\out\','PDF,TIF','{2}','{3}','{4}',{5},'Archive',1,30)",

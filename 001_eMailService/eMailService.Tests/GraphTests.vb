@@ -1,4 +1,4 @@
-''' <summary>Job E6: a Graph profile holds the poll pass until its download releases it through ReadyForNextRow.</summary>
+''' <summary>A Graph profile holds the poll pass until its download releases it through ReadyForNextRow.</summary>
 Public Class GraphTests
     <Fact>
     Public Sub GraphProfileReleasesThePassBeforeTheNextRow()

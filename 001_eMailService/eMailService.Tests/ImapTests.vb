@@ -49,7 +49,7 @@ Public Module ImapKit
     End Function
 End Module
 
-''' <summary>Job E4: the IMAP profile.</summary>
+''' <summary>The IMAP profile.</summary>
 Public Class ImapTests
     <Fact>
     Public Sub ImapProfileSavesAttachmentsMovesMailsAndGoesOnAfterAWrongFolder()

@@ -1,4 +1,4 @@
-''' <summary>Jobs E7, E8, E9 and E11: body PDF, download options, names, index file and backups.</summary>
+''' <summary>Body PDF, download options, names, index file and backups.</summary>
 Public Class MailPartsTests
     ' The pages of each file left in FilePath (B the body, A1 A2 the PDF, T the TIF), files apart by ";", variants by "|".
     <Theory>

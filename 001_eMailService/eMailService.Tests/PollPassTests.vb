@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-''' <summary>Jobs E1, E2, E3 and E12: start and stop, the poll pass, the POP3 profile and the log file.</summary>
+''' <summary>Start and stop, the poll pass, the POP3 profile and the log file.</summary>
 Public Class PollPassTests
     Private Shared Sub AddPop3Profile(wf As String, d As Dovecot, name As String, enabled As Integer, password As String, Optional fileType As String = "PDF")
         Sql(wf & "/Batch.mdb", String.Format("INSERT INTO eMail(Enabled,ProfileName,SRVtype,MailServer,Port,UserName,Password,FilePath,FileType,DownloadOption) VALUES ({0},'{1}','POP3','127.0.0.1',{2},'alice','{3}','{4}\out\','{5}','Attachments only')",

@@ -1,4 +1,4 @@
-''' <summary>Jobs A1, A2, A5, A7 and A13: start and stop, the poll pass, "Loose pages" and "1 File/Batch - loose pages".</summary>
+''' <summary>Start and stop, the poll pass, "Loose pages" and "1 File/Batch - loose pages".</summary>
 Public Class ImportTests
     <Fact>
     Public Sub LoosePagesImportsEveryFileIntoOneBatch()

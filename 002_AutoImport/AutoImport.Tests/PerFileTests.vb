@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 
-''' <summary>Jobs A13-A16: batch names and index fields, the per-file rules, the error folder, the housekeeping.</summary>
+''' <summary>Batch names and index fields, the per-file rules, the error folder, the housekeeping.</summary>
 Public Class PerFileTests
     Implements IDisposable
 

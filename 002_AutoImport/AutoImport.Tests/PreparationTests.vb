@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-''' <summary>Jobs A3 and A4: RenameFiles prepares the files of a watched folder for the import routines.</summary>
+''' <summary>RenameFiles prepares the files of a watched folder for the import routines.</summary>
 Public Class PreparationTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>Jobs A6, A8 to A12: the separations by file, by document and by separator sheet, and DeleteSubfolder.</summary>
+''' <summary>The separations by file, by document and by separator sheet, and DeleteSubfolder.</summary>
 Public Class SeparationTests
     ''' <summary>A TIFF of barcode pages made with Ghostscript: "S" a separator sheet (1234567890), any other letter another code.</summary>
     Private Sub MakeSepTiff(path As String, pages As String)

@@ -45,10 +45,10 @@ Module SharedSubs
         If Globals.MailIndex = "1" Then
             WriteToLogFile("MailIndex = 1, try create indexfile")
 
-            Dim StringLenght As String
-            StringLenght = InStr(Globals.OutgoingSMTPtoAddress, "@")
-            Dim EmailDoamin As String = Mid(Globals.OutgoingSMTPtoAddress, StringLenght + 1, Len(Globals.OutgoingSMTPtoAddress))
-            Dim EmailUser As String = Left(Globals.OutgoingSMTPtoAddress, Math.Max(0, Len(Globals.OutgoingSMTPtoAddress) - (Len(Globals.OutgoingSMTPtoAddress) - StringLenght + 1)))
+            Dim AtPosition As Integer
+            AtPosition = InStr(Globals.OutgoingSMTPtoAddress, "@")
+            Dim EmailDoamin As String = Mid(Globals.OutgoingSMTPtoAddress, AtPosition + 1, Len(Globals.OutgoingSMTPtoAddress))
+            Dim EmailUser As String = Left(Globals.OutgoingSMTPtoAddress, Math.Max(0, Len(Globals.OutgoingSMTPtoAddress) - (Len(Globals.OutgoingSMTPtoAddress) - AtPosition + 1)))
 
             ' Replaces the last three characters with "txt", so "mail.eml" becomes "mail.txt".
             ' This assumes a three-letter extension.

@@ -12,10 +12,10 @@ Module UniqueGUID
         Try
             ' An address without "@" (or none, as in the folder service) makes Left throw here, and the
             ' Catch gives the plain name.
-            Dim StringLenght As String
-            StringLenght = InStr(Globals.OutgoingSMTPtoAddress, "@")
-            Dim EmailDoamin As String = Mid(Globals.OutgoingSMTPtoAddress, StringLenght + 1, Len(Globals.OutgoingSMTPtoAddress))
-            Dim EmailUser As String = Left(Globals.OutgoingSMTPtoAddress, Len(Globals.OutgoingSMTPtoAddress) - (Len(Globals.OutgoingSMTPtoAddress) - StringLenght + 1))
+            Dim AtPosition As Integer
+            AtPosition = InStr(Globals.OutgoingSMTPtoAddress, "@")
+            Dim EmailDoamin As String = Mid(Globals.OutgoingSMTPtoAddress, AtPosition + 1, Len(Globals.OutgoingSMTPtoAddress))
+            Dim EmailUser As String = Left(Globals.OutgoingSMTPtoAddress, Len(Globals.OutgoingSMTPtoAddress) - (Len(Globals.OutgoingSMTPtoAddress) - AtPosition + 1))
 
             If Globals.emailFileName = "{All After @}" Then
                 myGUIDvar = EmailDoamin & Globals.DelChar & Now.Minute & Left(System.Guid.NewGuid().ToString(), 5)
